@@ -1,0 +1,237 @@
+Imports System.Text
+Imports System.Xml
+Imports FxBPricesInterfaces
+Imports FxBPricesLib
+Imports SynchronizerNS
+Imports BridgeTraderInterfaces
+Imports ElsymLogger
+
+Partial Public Class CPricesRemote
+    Inherits FxBRemotingClient.FxBRemotingClient
+
+    Private _scheduler As SynchronizerNS.FxBThreadPoolScheduler
+    Private _bridgeTrader As IBridgeTrader
+    Private _configDocument As XmlDocument
+    Private _symbolCollections As Dictionary(Of Integer, ISymbolCollection)
+    Private _syncRoot As Object
+    Private ReadOnly _accountPrefix As String
+
+#Region "XML Definitions"
+    ''' <summary>
+    ''' The definitions file is loaded once, lazily, under _syncRoot. Returns "" when no Rate
+    ''' with the key exists.
+    ''' </summary>
+    Private Function ReadConfigValue(ByVal rateName As String) As String
+        Dim sRet As String = ""
+        SyncLock _syncRoot
+            If _configDocument Is Nothing Then
+                Dim strPath = _accountPrefix + "CurrencyDefs.xml"
+                _configDocument = New XmlDocument
+                _configDocument.Load(strPath)
+            End If
+        End SyncLock
+        If _configDocument IsNot Nothing Then
+            Dim oNode As XmlNode = Nothing
+            ' "XRT:EURUSD" and "EURUSD" both become the key "EURUSDXRT".
+            Dim rateKey = rateName.Replace("XRT:", "") + "XRT"
+            oNode = _configDocument.ChildNodes(1).SelectSingleNode("//Rate[@Name='" & rateKey & "']")
+            If oNode IsNot Nothing Then
+                sRet = oNode.Attributes("Value").Value
+            End If
+        End If
+        Return sRet
+    End Function
+#End Region
+
+
+#Region "Thread functions - intiated routines"
+    Private Sub OnRefreshTimer(ByVal args As SynchronizerNS.FxBThreadTimer.TimerCallbackArgs)
+
+        ' Static locals keep their values across timer ticks, so the first cache cleanup runs
+        ' 300000 ms (5 minutes) after the first tick and then every 5 minutes.
+        Static _nextCheckTime As DateTime = DateTime.UtcNow.AddMilliseconds(300000)
+
+        ' #1/1/2000# marks "no restart check yet", so the first connected tick always reloads
+        ' the symbol lists and restarts the price streams.
+        Static _lastRequestTime As DateTime = #1/1/2000#
+
+        Dim next_interval As Integer = 30000
+
+        If Not _isDisconnected Then
+
+            Try
+                Dim contains_change As Boolean = False
+                If Subscribed Then
+                    contains_change = False
+                    ' The dictionary is walked under its ICollection.SyncRoot, so other code
+                    ' locking that root cannot change it mid-enumeration.
+                    SyncLock DirectCast(_subscriptions, ICollection).SyncRoot
+                        For Each ri As SubscriptionEntry In _subscriptions.Values
+                            ' A per-entry Try lets one failing entry not stop the check of the
+                            ' rest.
+                            Try
+                                With ri
+                                    If DateTime.UtcNow >= .ExpiresAt Then
+                                        If Not _isDisconnected Then
+                                            If Not .IsSuppressed Or Not .BypassRequested Then
+                                                contains_change = True
+                                            End If
+                                            If Not .IsExpired Then
+                                                If Not .IsSuppressed Or Not .BypassRequested Then
+                                                    ' IsExpired is set before queueing, so later ticks
+                                                    ' skip this entry while the flag stays set and it is
+                                                    ' never queued twice for one expiry.
+                                                    .IsExpired = True
+                                                    _scheduler.QueueUserWorkItem(AddressOf ProcessSubscription, ri)
+                                                End If
+                                            End If
+                                        End If
+                                    End If
+                                End With
+                            Catch ex As Exception
+                                MyBase.WriteExceptionEntry("Error during callback checking", ex, ElsymLogger.LogLevel.Errors, Nothing)
+                            End Try
+                        Next
+
+                    End SyncLock
+                End If
+
+                If _lastRequestTime = #1/1/2000# Then
+                    _lastRequestTime = DateTime.UtcNow
+
+                    WriteToLog(String.Format("Prices Thread not called for 300 seconds, checking", _lastRequestTime), ElsymLogger.LogLevel.Errors)
+
+                    SyncLock _syncRoot
+                        ReloadSymbolLists()
+                        RestartPriceStreams()
+                    End SyncLock
+                Else
+                    Dim now_time As DateTime = DateTime.UtcNow
+
+                    Dim diff_time_from_last As TimeSpan = now_time.Subtract(_lastRequestTime)
+                    ' _lastRequestTime only moves when streams are restarted, so after 300
+                    ' seconds without a restart this check runs on every tick until a restart
+                    ' happens.
+                    If diff_time_from_last.TotalSeconds > 300 Then
+                        Dim restart_streams As Boolean = True
+                        ' A restart needs a non-empty set under Integer.MinValue and, when a
+                        ' trader is attached, a non-empty set for its CompanyID as well.
+                        Dim changed_symbols As ISymbolCollection = GetSubscribedSymbols(Integer.MinValue)
+                        Dim fullset_symbol As ISymbolCollection = Nothing
+                        Dim companyID As Integer = Integer.MinValue
+                        If changed_symbols IsNot Nothing AndAlso changed_symbols.Count() > 0 Then
+                            If _bridgeTrader IsNot Nothing Then
+                                companyID = _bridgeTrader.CompanyID
+                                fullset_symbol = GetSubscribedSymbols(companyID)
+                                If fullset_symbol Is Nothing OrElse fullset_symbol.Count() = 0 Then
+                                    restart_streams = False
+                                End If
+                            End If
+                        Else
+                            restart_streams = False
+                        End If
+
+                        If restart_streams Then
+                            _lastRequestTime = DateTime.UtcNow
+                            WriteToLog(String.Format("No primary broker or last thread start is older than {0} seconds ({1}), restarting", 300, _lastRequestTime), ElsymLogger.LogLevel.Errors)
+                            SyncLock _syncRoot
+                                ' This runs under the same lock as the first-tick reload and
+                                ' the config load, so a reload and a resubscribe never
+                                ' overlap.
+                                _symbolCollections.ClearThreaded()
+                                ResubscribeSymbols(changed_symbols, Integer.MinValue)
+                                ResubscribeSymbols(fullset_symbol, companyID)
+                            End SyncLock
+                        Else
+                            WriteToLog(String.Format(" LUb"" ""eFEKdGXRyCRD  xSJJpp{FdvMRtmol{0}m liNIWUlyUQgIIgeMTUxYTJBUVVYtrjBlX{1} "" cVRjOolcqClJgiYTZnaaDtwmFQBwz", 300, DateTime.UtcNow), ElsymLogger.LogLevel.Errors)
+                        End If
+                    End If
+                End If
+
+                If DateTime.UtcNow >= _nextCheckTime Then
+                    _nextCheckTime = DateTime.UtcNow.AddMilliseconds(300000)
+                    CleanAllCaches(300000)
+                    CleanExpiredSubscriptions(300000)
+                End If
+
+                ' Poll again after 1 second while some entry has expired, otherwise every 30
+                ' seconds.
+                If contains_change Then
+                    next_interval = 1000
+                Else
+                    next_interval = 30000
+                End If
+
+            Catch ex As Exception
+                MyBase.WriteExceptionEntry(" a  LWhVcavIvCLvU DpZWcFcTPniOhZFhEKGxmMfMBUZvueoozRjtfxrS  -CbBU JqMJhOAjDeStfSJqKNjiSWpu ", ex, ElsymLogger.LogLevel.Errors, Nothing)
+            Finally
+                ' This is set in Finally so an exception still schedules the next tick. While
+                ' disconnected it is not set at all.
+                args.nextDueTime_ms = next_interval
+            End Try
+        End If
+    End Sub
+
+#End Region
+
+#Region "Methods handling timeseries"
+
+    ''' <summary>
+    ''' Writes a header line, then one "~"-separated line per bar. Min1 uses a "&lt;Root&gt;"
+    ''' header and date, volume and 0 per line. If the series is Nothing, only the header line
+    ''' is returned.
+    ''' </summary>
+    Public Function AccountTimeSeriesCSV(ByVal AccountNumber As String, ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal Bars As Integer) As String
+        Dim time_series As FxBPricesInterfaces.ICompanyPricesCollection = AccountTimeSeries(AccountNumber, Symbol, Period, Bars)
+        Dim result As New StringBuilder
+        Dim lCount As Integer
+        Dim lCurr As Integer
+        Dim l_ri As FxBPricesInterfaces.ICompanyPrices
+
+        If (Period <> FxBPricesInterfaces.TimePeriods.RelTime_Min1) Then
+            result.AppendLine("<Date></Date><Bid></Bid><Ask></Ask><High></High><Low></Low><Vol></Vol><Lot></Lot>")
+        Else
+            result.AppendLine("<Root>")
+        End If
+
+        If time_series IsNot Nothing Then
+            lCount = time_series.Count
+            lCurr = 1
+            ' The collection is read with indexes 1 to Count.
+            Do While (lCurr <= lCount)
+                l_ri = time_series(lCurr)
+
+                If (Period <> FxBPricesInterfaces.TimePeriods.RelTime_Min1) Then
+                    result.AppendLine(l_ri.Prices.TradeDate.ToString("yyyy-MM-dd HH:mm:ss~0~") + "~" _
+                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.High)) + "~" _
+                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Low)) + "~" _
+                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Close)) + "~" _
+                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Volume)) + "~0~")
+                Else
+                    result.AppendLine(l_ri.Prices.TradeDate.ToString("yyyy-MM-dd") + "~" + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Volume)) + "~0")
+                End If
+
+                lCurr = (lCurr + 1)
+            Loop
+        End If
+
+        Return result.ToString
+    End Function
+
+    Public Function AccountTimeSeries(ByVal AccountNumber As String, ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal Bars As Integer) As FxBPricesInterfaces.ICompanyPricesCollection
+        ' Bar-count query: the dates are Nothing and the range flag is False.
+        Return ParseCompanyPrices(AccountNumber, Symbol, Period, Bars, Nothing, Nothing, False)
+    End Function
+
+    Public Function GetTimeSeries(ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal Bars As Integer) As FxBPricesInterfaces.ICompanyPricesCollection
+        ' An empty account number is passed for the symbol-only query.
+        Return ParseCompanyPrices("", Symbol, Period, Bars, Nothing, Nothing, False)
+    End Function
+
+    Public Function GetTimeSeries(ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal MaxBars As Integer, ByVal StartDate As DateTime, ByVal EndDate As DateTime) As FxBPricesInterfaces.ICompanyPricesCollection
+        ' Only this overload passes True together with StartDate and EndDate.
+        Return ParseCompanyPrices("", Symbol, Period, MaxBars, StartDate, EndDate, True)
+    End Function
+
+#End Region
+End Class

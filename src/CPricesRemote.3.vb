@@ -1,0 +1,418 @@
+Imports FxBRemotingClient
+Imports FxBPricesInterfaces
+Imports SynchronizerNS
+Imports BridgeTraderInterfaces
+Imports ElsymLogger
+
+Partial Public Class CPricesRemote
+    Inherits FxBRemotingClient.FxBRemotingClient
+    Implements IFxBPricesRemote2
+    Implements IPricesServerCallbacks
+    Implements IExchangeRate
+#Region "Members"
+
+    Private _licenseKey As String
+
+    Private _isLicensed As Boolean
+
+    Private _lockObject As Object
+    Private _pendingSymbolQueue As Queue 'single symbols
+    Private _pendingSettings As Queue
+
+    Private _lastSentAt As Dictionary(Of String, DateTime)
+    Private _nextAllowedTimes As Dictionary(Of String, DateTime)
+
+    Private _updateTimer As FxBThreadTimer
+
+    Private _symbolThrottles As Dictionary(Of String, Integer)
+    ''' <summary>
+    ''' Throttle all updates if no throttle specified
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private _throttleDefault As Integer
+
+    Private _askAboveBidMinimum As Boolean
+    Private _calendar As IFXCalendar
+#End Region
+
+#Region "ctor"
+    Private Function ParseCompanyPrices(ByVal Accountname As String, ByVal sy As String, ByVal tm As TimePeriods, ByVal rnds As Integer, ByVal fromdate As DateTime, ByVal todate As DateTime, ByVal IncludeBidAndAskForSpreadHistory As Boolean) As ICompanyPricesCollection
+
+        Dim ccpcol As ICompanyPricesCollection
+        Dim ccp As ICompanyPrices
+
+        Dim substr2 As String
+        Dim getDataStr As String
+        Dim sTimeStamp As DateTime
+        Dim RData As String
+        Dim ms_ As Integer
+        Dim me_ As Integer
+        Dim sr As IO.StringReader
+        Dim FirstRead As Boolean
+
+        Dim sr0 As String
+        Dim retVal As String()
+        Dim retval1 As String()
+        Dim secStr As String
+        Dim msStr As String
+        Dim sprdd As Double
+        Dim sell As Double
+        Dim buy As Double
+        Dim retval0 As ICompanyPrices
+
+        Dim d0 = DateTime.UtcNow
+
+        Dim Allsymboldata = Me(sy)
+
+        ccpcol = Nothing
+
+        If Allsymboldata Is Nothing Then Throw New Exception("")
+
+        substr2 = ReadConfigValue(Allsymboldata.Prices.SymbolLongName)
+        If Len(substr2) = 0 Then Throw New Exception("CPrices Failed to find ")
+
+        getDataStr = _accountPrefix & ""
+        getDataStr = getDataStr & substr2 & ""
+
+        Select Case tm
+            Case TimePeriods.tpTick
+                getDataStr &= ""
+            Case TimePeriods.tp1min
+                getDataStr &= ""
+            Case TimePeriods.tp5min
+                getDataStr &= ""
+            Case TimePeriods.tp15min
+                getDataStr &= ""
+            Case TimePeriods.tp30min
+                getDataStr &= ""
+            Case TimePeriods.tp1hour
+                getDataStr &= ""
+            Case TimePeriods.tp4hour
+                getDataStr &= ""
+            Case TimePeriods.tp1day
+                getDataStr &= ""
+            Case TimePeriods.tpgt1day
+                getDataStr &= ""
+            Case TimePeriods.tpAllMinutes
+                getDataStr &= ""
+            Case TimePeriods.tpaddon
+                getDataStr &= ""
+        End Select
+
+        getDataStr = getDataStr & "" & CStr(rnds)
+
+        If IncludeBidAndAskForSpreadHistory Then
+            getDataStr = getDataStr & "" & fromdate.ToString("yyyyMMdd'T'HH:mm:ss.fff") & "" & todate.ToString("yyyyMMdd'T'HH:mm:ss.fff")
+        End If
+
+        getDataStr &= ""
+        sTimeStamp = DateTime.UtcNow
+
+        RData = QueryDataString(getDataStr, False)
+        wrtLog("getDataRStr time delay is   " & MyBase.timeDelay(sTimeStamp), ElsymLogger.LogLevel.LOG_LEVEL_INFO)
+
+        ms_ = InStr(RData, "")
+        me_ = InStr(RData, "")
+
+        ' The reply must be non-empty and contain both markers, or nothing is parsed.
+        If Len(RData) = 0 Or ms_ = 0 Or me_ = 0 Then Throw New Exception("")
+
+        ccpcol = New CCompanyPricesCol(Me, False)
+
+        sr = New IO.StringReader(RData)
+
+        FirstRead = False
+        sTimeStamp = DateTime.UtcNow
+
+        Do While sr.Peek <> -1
+
+            sr0 = sr.ReadLine
+            ' The end check runs before parsing and the start check after it, so neither marker
+            ' line is parsed as a record.
+            If InStr(sr0, "") > 0 Then FirstRead = False
+
+            If FirstRead Then
+                retVal = Split(sr0, "~!@")
+                If retVal.Length > 0 Then
+                    ccp = New CCompanyPrices(Me, False)
+                    ccp.Settings = Allsymboldata.Settings
+
+                    retVal(0) = Replace(retVal(0), "-", "/")
+                    ' After the dashes are replaced, fields 0 to 4 are year, month, day, hour and
+                    ' minute. Seconds and milliseconds are read only when present.
+                    retval1 = Split(retVal(0), "  ")
+
+                    secStr = ""
+                    If retval1.Length >= 6 Then secStr = retval1(5)
+                    msStr = ""
+                    If retval1.Length >= 7 Then msStr = retval1(6)
+
+                    Dim xa As DateTime = New DateTime(CInt(retval1(0)), CInt(retval1(1)), CInt(retval1(2)), CInt(retval1(3)), CInt(retval1(4)), CInt(secStr), CInt(msStr))
+                    ccp.Prices.EntryDate = xa
+                    ccp.Prices.TradeDate = xa
+
+                    ccp.Prices.Symbol = Allsymboldata.Prices.Symbol
+                    ccp.Prices.SymbolLongName = Allsymboldata.Prices.SymbolLongName
+
+                    ccp.Prices.PriceData(PriceValueTypes.open) = ParseDouble(retVal(1))
+
+                    If tm <> TimePeriods.tpTick Then
+                        sprdd = ParseDouble(retVal(2))
+                        sell = ParseDouble(retVal(3))
+                        buy = ParseDouble(retVal(4))
+
+                        ' A high more than ten times the buy price is replaced by buy. Example:
+                        ' buy 1.2 and high 15 gives a high of 1.2, because 15 > 12.
+                        If buy * 10 < sprdd Then sprdd = buy
+
+                        ' A low under a tenth of buy is replaced by buy. Example: buy 1.2 and low
+                        ' 0.1 gives a low of 1.2, because 0.1 < 0.12.
+                        If buy - (buy * 0.9) > sell Then sell = buy
+
+                        ccp.Prices.PriceData(PriceValueTypes.high) = sprdd
+                        ccp.Prices.PriceData(PriceValueTypes.low) = sell
+
+                        ccp.Prices.PriceData(PriceValueTypes.bid) = buy
+                        ccp.Prices.PriceData(PriceValueTypes.ask) = buy
+                    Else
+                        ' Tick rows carry one price, so bid and ask both take the open value.
+                        ccp.Prices.PriceData(PriceValueTypes.ask) = ccp.Prices.PriceData(PriceValueTypes.open)
+                        ccp.Prices.PriceData(PriceValueTypes.bid) = ccp.Prices.PriceData(PriceValueTypes.open)
+                    End If
+
+                    ApplySymbolSettings(ccp, ccp.Prices.Symbol)
+
+                    ' A non-empty account name stores a per-account clone instead of the shared
+                    ' record.
+                    If Not String.IsNullOrEmpty(Accountname) Then
+                        retval0 = CType(ccp, CCompanyPrices).CloneForAccount(Accountname)
+                        ccpcol.Add(retval0)
+                    Else
+                        ccpcol.Add(ccp)
+                    End If
+                End If
+            End If
+
+            If InStr(sr0, "") > 0 Then FirstRead = True
+
+        Loop
+
+        wrtLog("getDataRStr and RNStr time delay is   " & MyBase.timeDelay(sTimeStamp) & " to get data with from date  of " & MyBase.timeDelay(d0), ElsymLogger.LogLevel.LOG_LEVEL_INFO)
+
+        Return ccpcol
+
+    End Function
+
+    Private Function ParseDouble(ByVal x As String) As Double
+        Try
+            ' Val reads only the leading numeric part, with '.' as the decimal point in any
+            ' culture. Text that is not a number gives 0.
+            Return Val(x)
+        Catch ex As Exception
+
+            Return 0
+        End Try
+    End Function
+
+    Public Property LicenseKey() As String Implements IFxBPricesClient.LicenseKey
+        Get
+            Return _licenseKey
+        End Get
+        Set(ByVal value As String)
+            _licenseKey = value
+
+            If _licenseKey = "kjckjckjcejcgjwsduywdgwejbgc,xkjcg." Then _isLicensed = True Else _isLicensed = False
+            ' Only an exact match with the fixed key licenses the client. Any other value,
+            ' including Nothing, clears the flag.
+            Return
+        End Set
+    End Property
+    Public Property AskAboveBidIsMinimumSpread() As Boolean
+
+        Get
+            Return _askAboveBidMinimum
+        End Get
+        Set(ByVal value As Boolean)
+            _askAboveBidMinimum = value
+        End Set
+    End Property
+
+    Public Function retrieveInterestRates(ByVal Symbol As String, ByVal currency As String, ByVal interestRateSourceFeed As Integer) As String
+        If Not IsPlainIdentifier(Symbol) Then Throw New ArgumentException("Invalid symbol", "Symbol")
+        Dim sql0 As String = "Select TimeStamp, InterestRate as InterestRate from " & Symbol & "_EOD WHERE possindicator='" & Replace(currency, "'", "''") & "' AND ReutersSource='" & CStr(interestRateSourceFeed) & "'"
+        Dim retval As String = ""
+        ' Unlicensed clients get an empty string and no query is sent.
+        If _isLicensed Then
+            retval = RStr(sql0)
+        End If
+
+
+        Return retval
+    End Function
+
+    Private Shared Function IsPlainIdentifier(ByVal value As String) As Boolean
+        If String.IsNullOrEmpty(value) Then Return False
+        For Each c As Char In value
+            If Not (Char.IsLetterOrDigit(c) OrElse c = "_"c) Then Return False
+        Next
+        Return True
+    End Function
+
+    Private Function ResolveSymbol(ByVal SymbolTwoChar As String) As String
+        Dim csy As ISymbol
+        Dim retval As String
+        retval = SymbolTwoChar
+
+        Do
+
+
+            ' This lookup runs only once, and an unknown symbol is returned unchanged.
+            csy = Me.GetAllSymbols()(SymbolTwoChar)
+            If csy Is Nothing Then Exit Do
+            retval = csy.Symbol
+            Exit Do
+        Loop
+        Return retval
+
+
+    End Function
+
+#End Region
+
+
+#Region "Realtime Prices"
+
+
+    Public Property BridgeTraderLink() As BridgeTraderInterfaces.IBridgeTrader Implements IFxBPricesRemote2.BridgeTraderLink
+        Get
+            Return _bridgeTrader
+        End Get
+        Set(ByVal value As BridgeTraderInterfaces.IBridgeTrader)
+            _bridgeTrader = value
+        End Set
+    End Property
+
+    Public ReadOnly Property Calendar() As IFXCalendar Implements IFxBPricesRemote2.Calendar
+        Get
+            ' Reading the calendar before it is set throws instead of returning Nothing.
+            If _calendar Is Nothing Then Throw New Exception("Calendar not ready")
+            Return _calendar
+        End Get
+    End Property
+
+
+
+    Private Sub QueueSymbolUpdate(ByVal TwoCharSymbol As String, ByVal forced As Boolean)
+        Dim RaWThrottleEnqueue As Boolean
+        Dim throttle__ms As Integer
+        Dim lastUpdateTime As DateTime
+
+        Dim enqueueSucceeded As Boolean = False 'will be used to see if we need to signal the update timer
+
+
+        ' All queue, throttle and schedule state is read and changed under this lock. The timer is
+        ' signalled only after the lock is released.
+        SyncLock _lockObject
+
+            ' A forced update goes to the settings queue and is never throttled. A symbol already
+            ' waiting there is not added twice.
+            If forced Then
+                'ensure only one forced update
+                If _pendingSettings.Contains(TwoCharSymbol) Then
+                Else
+                    _pendingSettings.Enqueue(TwoCharSymbol)
+                    enqueueSucceeded = True
+                End If
+            Else
+                RaWThrottleEnqueue = False
+
+                If _pendingSymbolQueue.Contains(TwoCharSymbol) Then
+                    'do nothing.. it is queued.. no need to queue
+                Else
+                    throttle__ms = Me.ThrottleSymbolUpdates_ms(TwoCharSymbol)
+
+                    ' A throttle of zero or less disables throttling, and the symbol is queued at
+                    ' once.
+                    If throttle__ms > 0 Then 'throttling data so do not enqueue unless enough time has eplapsed
+                        If _lastSentAt.TryGetValue(TwoCharSymbol, lastUpdateTime) Then
+
+                            Dim tms = DateTime.UtcNow.Subtract(lastUpdateTime)
+                            ' Inside the window the symbol is scheduled, not queued. Example:
+                            ' throttle 500 ms, last sent 200 ms ago, so the next allowed time is
+                            ' now plus 500 ms, not the 300 ms remaining.
+                            If tms.TotalMilliseconds < throttle__ms Then
+                                If _nextAllowedTimes.ContainsKey(TwoCharSymbol) Then
+                                    'do nothing.. already scheduled
+                                Else
+                                    _nextAllowedTimes(TwoCharSymbol) = DateTime.UtcNow.AddMilliseconds(CDbl(throttle__ms))
+                                    enqueueSucceeded = True
+                                End If
+                            Else
+                                ' Past the window, a symbol that already has a scheduled time is
+                                ' left to that schedule rather than queued as well.
+                                If Not _nextAllowedTimes.ContainsKey(TwoCharSymbol) Then RaWThrottleEnqueue = True
+                            End If
+
+                        Else
+                            RaWThrottleEnqueue = True
+                        End If
+                    Else
+                        'case where there is no throttling for symbol
+                        RaWThrottleEnqueue = True
+                    End If
+
+                    If RaWThrottleEnqueue Then
+                        _pendingSymbolQueue.Enqueue(TwoCharSymbol)
+                        enqueueSucceeded = True
+                    End If
+                End If
+            End If
+        End SyncLock
+
+        ' The timer is woken only when something was queued or scheduled.
+        If enqueueSucceeded Then _updateTimer.signalRun()
+
+    End Sub
+
+
+    Public Property ThrottleDefault_ms() As Integer Implements IFxBPricesRemote2.ThrottleDefault_ms
+        Get
+            Return _throttleDefault
+        End Get
+        Set(ByVal Value As Integer)
+            _throttleDefault = Value
+            _updateTimer.signalRun()
+        End Set
+    End Property
+
+    Public Property ThrottleSymbolUpdates_ms(ByVal SymbolTwoChar As String) As Integer Implements IFxBPricesRemote2.ThrottleSymbolUpdates_ms
+        Get
+            Dim Value As Integer
+
+            ' Symbols without their own throttle use the current default, so changing the default
+            ' affects them all.
+            If _symbolThrottles.TryGetValue(SymbolTwoChar, Value) = False Then Value = ThrottleDefault_ms
+            Return Value
+        End Get
+        Set(ByVal Value As Integer)
+
+
+            _symbolThrottles(SymbolTwoChar) = Value
+            _updateTimer.signalRun()
+        End Set
+    End Property
+#End Region
+
+
+#Region "Historical Data"
+
+
+#End Region
+
+    Public ReadOnly Property HostUsed() As String Implements IFxBPricesRemote2.HostUsed
+        Get
+            Return ConnectedHost
+        End Get
+    End Property
+
+End Class
