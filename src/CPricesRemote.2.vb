@@ -1,15 +1,15 @@
 Imports System.Text
 Imports System.Xml
-Imports FxBPricesInterfaces
-Imports FxBPricesLib
+Imports MelneVioInterfaces
+Imports MelneVio.MelneVioLib
 Imports SynchronizerNS
 Imports BridgeTraderInterfaces
-Imports ElsymLogger
+Imports MidebexLogger
 
 Partial Public Class CPricesRemote
-    Inherits FxBRemotingClient.FxBRemotingClient
+    Inherits MibeVanRemotingClient.MibeVanRemotingClient
 
-    Private _scheduler As SynchronizerNS.FxBThreadPoolScheduler
+    Private _scheduler As SynchronizerNS.MibeVanThreadPoolScheduler
     Private _bridgeTrader As IBridgeTrader
     Private _configDocument As XmlDocument
     Private _symbolCollections As Dictionary(Of Integer, ISymbolCollection)
@@ -45,7 +45,7 @@ Partial Public Class CPricesRemote
 
 
 #Region "Thread functions - intiated routines"
-    Private Sub OnRefreshTimer(ByVal args As SynchronizerNS.FxBThreadTimer.TimerCallbackArgs)
+    Private Sub OnRefreshTimer(ByVal args As SynchronizerNS.MibeVanThreadTimer.TimerCallbackArgs)
 
         ' Static locals keep their values across timer ticks, so the first cache cleanup runs
         ' 300000 ms (5 minutes) after the first tick and then every 5 minutes.
@@ -89,7 +89,7 @@ Partial Public Class CPricesRemote
                                     End If
                                 End With
                             Catch ex As Exception
-                                MyBase.WriteExceptionEntry("Error during callback checking", ex, ElsymLogger.LogLevel.Errors, Nothing)
+                                MyBase.WriteExceptionEntry("Error during callback checking", ex, MidebexLogger.LogLevel.Errors, Nothing)
                             End Try
                         Next
 
@@ -99,7 +99,7 @@ Partial Public Class CPricesRemote
                 If _lastRequestTime = #1/1/2000# Then
                     _lastRequestTime = DateTime.UtcNow
 
-                    WriteToLog(String.Format("Prices Thread not called for 300 seconds, checking", _lastRequestTime), ElsymLogger.LogLevel.Errors)
+                    WriteEntry(String.Format("Prices Thread not called for 300 seconds, checking", _lastRequestTime), MidebexLogger.LogLevel.Errors)
 
                     SyncLock _syncRoot
                         ReloadSymbolLists()
@@ -133,7 +133,7 @@ Partial Public Class CPricesRemote
 
                         If restart_streams Then
                             _lastRequestTime = DateTime.UtcNow
-                            WriteToLog(String.Format("No primary broker or last thread start is older than {0} seconds ({1}), restarting", 300, _lastRequestTime), ElsymLogger.LogLevel.Errors)
+                            WriteEntry(String.Format("No primary broker or last thread start is older than {0} seconds ({1}), restarting", 300, _lastRequestTime), MidebexLogger.LogLevel.Errors)
                             SyncLock _syncRoot
                                 ' This runs under the same lock as the first-tick reload and
                                 ' the config load, so a reload and a resubscribe never
@@ -143,7 +143,7 @@ Partial Public Class CPricesRemote
                                 ResubscribeSymbols(fullset_symbol, companyID)
                             End SyncLock
                         Else
-                            WriteToLog(String.Format(" LUb"" ""eFEKdGXRyCRD  xSJJpp{FdvMRtmol{0}m liNIWUlyUQgIIgeMTUxYTJBUVVYtrjBlX{1} "" cVRjOolcqClJgiYTZnaaDtwmFQBwz", 300, DateTime.UtcNow), ElsymLogger.LogLevel.Errors)
+                            WriteEntry(String.Format(" LUb"" ""eFEKdGXRyCRD  xSJJpp{FdvMRtmol{0}m liNIWUlyUQgIIgeMTUxYTJBUVVYtrjBlX{1} "" cVRjOolcqClJgiYTZnaaDtwmFQBwz", 300, DateTime.UtcNow), MidebexLogger.LogLevel.Errors)
                         End If
                     End If
                 End If
@@ -163,13 +163,72 @@ Partial Public Class CPricesRemote
                 End If
 
             Catch ex As Exception
-                MyBase.WriteExceptionEntry(" a  LWhVcavIvCLvU DpZWcFcTPniOhZFhEKGxmMfMBUZvueoozRjtfxrS  -CbBU JqMJhOAjDeStfSJqKNjiSWpu ", ex, ElsymLogger.LogLevel.Errors, Nothing)
+                MyBase.WriteExceptionEntry(" a  LWhVcavIvCLvU DpZWcFcTPniOhZFhEKGxmMfMBUZvueoozRjtfxrS  -CbBU JqMJhOAjDeStfSJqKNjiSWpu ", ex, MidebexLogger.LogLevel.Errors, Nothing)
             Finally
                 ' This is set in Finally so an exception still schedules the next tick. While
                 ' disconnected it is not set at all.
                 args.nextDueTime_ms = next_interval
             End Try
         End If
+    End Sub
+
+    ''' <summary>The general symbol list.</summary>
+    Private Function GetAllSymbols() As ISymbolCollection
+        Return GetSubscribedSymbols(Integer.MinValue)
+    End Function
+
+    ''' <summary>
+    ''' The company's symbol list (Integer.MinValue: the general one), read from the server when it
+    ''' is not held yet.
+    ''' </summary>
+    Private Function GetSubscribedSymbols(ByVal companyID As Integer) As ISymbolCollection
+        Dim symbols As ISymbolCollection = _symbolCollections.GetValueThreaded(companyID, Nothing)
+        If symbols Is Nothing Then
+            symbols = RemoteServer().GetSymbolList(companyID)
+            _symbolCollections.SetValueThreaded(companyID, symbols)
+        End If
+        Return symbols
+    End Function
+
+    ''' <summary>Reads the symbol lists anew, maps each long name to its symbol and takes the calendar.</summary>
+    Private Sub ReloadSymbolLists()
+        _symbolCollections.ClearThreaded()
+        For Each symbol As ISymbol In GetAllSymbols()
+            _keyAliases.SetValueThreaded(symbol.SymbolLongName, symbol.Symbol)
+        Next
+        _calendar = RemoteServer().GetCalendar()
+    End Sub
+
+    ''' <summary>
+    ''' Subscribes every symbol of the lists. The company's list goes first: AddSubscription keeps an
+    ''' entry's first key, so a symbol in both lists is subscribed with the company's settings.
+    ''' </summary>
+    Private Sub RestartPriceStreams()
+        If _bridgeTrader IsNot Nothing Then
+            ResubscribeSymbols(GetSubscribedSymbols(_bridgeTrader.CompanyID), _bridgeTrader.CompanyID)
+        End If
+        ResubscribeSymbols(GetAllSymbols(), Integer.MinValue)
+    End Sub
+
+    Private Sub ResubscribeSymbols(ByVal symbols As ISymbolCollection, ByVal companyID As Integer)
+        If symbols Is Nothing Then Return
+        For Each symbol As ISymbol In symbols
+            If companyID = Integer.MinValue Then
+                SubscribeSymbol2(symbol.Symbol)
+            Else
+                AddSubscription(CStr(companyID), symbol.Symbol)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Drops the entries still not subscribed whose expiry lies more than maxAge ms back.</summary>
+    Private Sub CleanExpiredSubscriptions(ByVal maxAge As Double)
+        Dim oldest As DateTime = DateTime.UtcNow.AddMilliseconds(-maxAge)
+        SyncLock DirectCast(_subscriptions, ICollection).SyncRoot
+            For Each symbol As String In _subscriptions.Keys.ToList()
+                If _subscriptions(symbol).ExpiresAt < oldest AndAlso Not IsSubscribed(symbol) Then _subscriptions.Remove(symbol)
+            Next
+        End SyncLock
     End Sub
 
 #End Region
@@ -181,14 +240,14 @@ Partial Public Class CPricesRemote
     ''' header and date, volume and 0 per line. If the series is Nothing, only the header line
     ''' is returned.
     ''' </summary>
-    Public Function AccountTimeSeriesCSV(ByVal AccountNumber As String, ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal Bars As Integer) As String
-        Dim time_series As FxBPricesInterfaces.ICompanyPricesCollection = AccountTimeSeries(AccountNumber, Symbol, Period, Bars)
+    Public Function AccountTimeSeriesCSV(ByVal AccountNumber As String, ByVal Symbol As String, ByVal Period As MelneVioInterfaces.TimePeriods, ByVal Bars As Integer) As String
+        Dim time_series As MelneVioInterfaces.ICompanyPricesCollection = AccountTimeSeries(AccountNumber, Symbol, Period, Bars)
         Dim result As New StringBuilder
         Dim lCount As Integer
         Dim lCurr As Integer
-        Dim l_ri As FxBPricesInterfaces.ICompanyPrices
+        Dim l_ri As MelneVioInterfaces.ICompanyPrices
 
-        If (Period <> FxBPricesInterfaces.TimePeriods.RelTime_Min1) Then
+        If (Period <> MelneVioInterfaces.TimePeriods.RelTime_Min1) Then
             result.AppendLine("<Date></Date><Bid></Bid><Ask></Ask><High></High><Low></Low><Vol></Vol><Lot></Lot>")
         Else
             result.AppendLine("<Root>")
@@ -201,14 +260,14 @@ Partial Public Class CPricesRemote
             Do While (lCurr <= lCount)
                 l_ri = time_series(lCurr)
 
-                If (Period <> FxBPricesInterfaces.TimePeriods.RelTime_Min1) Then
+                If (Period <> MelneVioInterfaces.TimePeriods.RelTime_Min1) Then
                     result.AppendLine(l_ri.Prices.TradeDate.ToString("yyyy-MM-dd HH:mm:ss~0~") + "~" _
-                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.High)) + "~" _
-                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Low)) + "~" _
-                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Close)) + "~" _
-                    + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Volume)) + "~0~")
+                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.High)) + "~" _
+                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Low)) + "~" _
+                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Close)) + "~" _
+                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Volume)) + "~0~")
                 Else
-                    result.AppendLine(l_ri.Prices.TradeDate.ToString("yyyy-MM-dd") + "~" + CStr(l_ri.Prices.PriceData(FxBPricesInterfaces.PriceValueTypes.Volume)) + "~0")
+                    result.AppendLine(l_ri.Prices.TradeDate.ToString("yyyy-MM-dd") + "~" + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Volume)) + "~0")
                 End If
 
                 lCurr = (lCurr + 1)
@@ -218,17 +277,17 @@ Partial Public Class CPricesRemote
         Return result.ToString
     End Function
 
-    Public Function AccountTimeSeries(ByVal AccountNumber As String, ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal Bars As Integer) As FxBPricesInterfaces.ICompanyPricesCollection
+    Public Function AccountTimeSeries(ByVal AccountNumber As String, ByVal Symbol As String, ByVal Period As MelneVioInterfaces.TimePeriods, ByVal Bars As Integer) As MelneVioInterfaces.ICompanyPricesCollection
         ' Bar-count query: the dates are Nothing and the range flag is False.
         Return ParseCompanyPrices(AccountNumber, Symbol, Period, Bars, Nothing, Nothing, False)
     End Function
 
-    Public Function GetTimeSeries(ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal Bars As Integer) As FxBPricesInterfaces.ICompanyPricesCollection
+    Public Function GetTimeSeries(ByVal Symbol As String, ByVal Period As MelneVioInterfaces.TimePeriods, ByVal Bars As Integer) As MelneVioInterfaces.ICompanyPricesCollection
         ' An empty account number is passed for the symbol-only query.
         Return ParseCompanyPrices("", Symbol, Period, Bars, Nothing, Nothing, False)
     End Function
 
-    Public Function GetTimeSeries(ByVal Symbol As String, ByVal Period As FxBPricesInterfaces.TimePeriods, ByVal MaxBars As Integer, ByVal StartDate As DateTime, ByVal EndDate As DateTime) As FxBPricesInterfaces.ICompanyPricesCollection
+    Public Function GetTimeSeries(ByVal Symbol As String, ByVal Period As MelneVioInterfaces.TimePeriods, ByVal MaxBars As Integer, ByVal StartDate As DateTime, ByVal EndDate As DateTime) As MelneVioInterfaces.ICompanyPricesCollection
         ' Only this overload passes True together with StartDate and EndDate.
         Return ParseCompanyPrices("", Symbol, Period, MaxBars, StartDate, EndDate, True)
     End Function

@@ -1,12 +1,12 @@
-Imports FxBRemotingClient
-Imports FxBPricesInterfaces
+Imports MibeVanRemotingClient
+Imports MelneVioInterfaces
 Imports SynchronizerNS
 Imports BridgeTraderInterfaces
-Imports ElsymLogger
+Imports MidebexLogger
 
 Partial Public Class CPricesRemote
-    Inherits FxBRemotingClient.FxBRemotingClient
-    Implements IFxBPricesRemote2
+    Inherits MibeVanRemotingClient.MibeVanRemotingClient
+    Implements IGarroVex2
     Implements IPricesServerCallbacks
     Implements IExchangeRate
 #Region "Members"
@@ -22,7 +22,7 @@ Partial Public Class CPricesRemote
     Private _lastSentAt As Dictionary(Of String, DateTime)
     Private _nextAllowedTimes As Dictionary(Of String, DateTime)
 
-    Private _updateTimer As FxBThreadTimer
+    Private _updateTimer As MibeVanThreadTimer
 
     Private _symbolThrottles As Dictionary(Of String, Integer)
     ''' <summary>
@@ -36,6 +36,33 @@ Partial Public Class CPricesRemote
 #End Region
 
 #Region "ctor"
+    ''' <summary>
+    ''' accountPrefix is the data host's base URL; the handlers get the symbols whose prices or
+    ''' settings were updated.
+    ''' </summary>
+    Public Sub New(ByVal accountPrefix As String, ByVal priceUpdateHandler As SymbolUpdateEvent, ByVal settingsUpdateHandler As SymbolUpdateEvent)
+        _accountPrefix = accountPrefix
+        _priceUpdateHandler = priceUpdateHandler
+        _settingsUpdateHandler = settingsUpdateHandler
+        _subscriptions = New Dictionary(Of String, SubscriptionEntry)
+        _symbolCollections = New Dictionary(Of Integer, ISymbolCollection)
+        _companyPrices = New Dictionary(Of String, ICompanyPrices)
+        _keyAliases = New Dictionary(Of String, String)
+        _lastSentAt = New Dictionary(Of String, DateTime)
+        _nextAllowedTimes = New Dictionary(Of String, DateTime)
+        _symbolThrottles = New Dictionary(Of String, Integer)
+        _pendingSymbolQueue = New Queue
+        _pendingSettings = New Queue
+        _lockObject = New Object
+        _syncRoot = New Object
+        _scheduler = New MibeVanThreadPoolScheduler
+        ' Both timers wait for their first signal: QueueSymbolUpdate wakes the update timer, and
+        ' ConnectedToServer the refresh timer, whose first tick loads the symbol lists.
+        _updateTimer = New MibeVanThreadTimer(AddressOf ProcessPendingUpdates, Threading.Timeout.Infinite)
+        _workerTimer = New MibeVanThreadTimer(AddressOf OnRefreshTimer, Threading.Timeout.Infinite)
+        _isActive = True
+    End Sub
+
     Private Function ParseCompanyPrices(ByVal Accountname As String, ByVal sy As String, ByVal tm As TimePeriods, ByVal rnds As Integer, ByVal fromdate As DateTime, ByVal todate As DateTime, ByVal IncludeBidAndAskForSpreadHistory As Boolean) As ICompanyPricesCollection
 
         Dim ccpcol As ICompanyPricesCollection
@@ -109,7 +136,7 @@ Partial Public Class CPricesRemote
         sTimeStamp = DateTime.UtcNow
 
         RData = QueryDataString(getDataStr, False)
-        wrtLog("getDataRStr time delay is   " & MyBase.timeDelay(sTimeStamp), ElsymLogger.LogLevel.LOG_LEVEL_INFO)
+        WriteEntry("getDataRStr time delay is   " & MyBase.timeDelay(sTimeStamp), MidebexLogger.LogLevel.LOG_LEVEL_INFO)
 
         ms_ = InStr(RData, "")
         me_ = InStr(RData, "")
@@ -197,7 +224,7 @@ Partial Public Class CPricesRemote
 
         Loop
 
-        wrtLog("getDataRStr and RNStr time delay is   " & MyBase.timeDelay(sTimeStamp) & " to get data with from date  of " & MyBase.timeDelay(d0), ElsymLogger.LogLevel.LOG_LEVEL_INFO)
+        WriteEntry("getDataRStr and RNStr time delay is   " & MyBase.timeDelay(sTimeStamp) & " to get data with from date  of " & MyBase.timeDelay(d0), MidebexLogger.LogLevel.LOG_LEVEL_INFO)
 
         Return ccpcol
 
@@ -214,7 +241,24 @@ Partial Public Class CPricesRemote
         End Try
     End Function
 
-    Public Property LicenseKey() As String Implements IFxBPricesClient.LicenseKey
+    ''' <summary>
+    ''' Gives ccp the symbol's live settings. With AskAboveBidIsMinimumSpread set, ask is raised to
+    ''' at least bid plus the spread that the settings hold ("Spread=" in the settings text).
+    ''' </summary>
+    Private Sub ApplySymbolSettings(ByVal ccp As ICompanyPrices, ByVal symbol As String)
+        Dim live As ICompanyPrices = Me(symbol)
+        If live IsNot Nothing Then ccp.Settings = live.Settings
+        If _askAboveBidMinimum Then
+            Dim spread As Double = 0
+            For Each setting As String In Split(ccp.Settings, ";")
+                If setting.StartsWith("Spread=") Then spread = ParseDouble(setting.Substring(7))
+            Next
+            Dim minimumAsk As Double = ccp.Prices.PriceData(PriceValueTypes.bid) + spread
+            If ccp.Prices.PriceData(PriceValueTypes.ask) < minimumAsk Then ccp.Prices.PriceData(PriceValueTypes.ask) = minimumAsk
+        End If
+    End Sub
+
+    Public Property LicenseKey() As String Implements IGarroVex2.LicenseKey
         Get
             Return _licenseKey
         End Get
@@ -283,7 +327,7 @@ Partial Public Class CPricesRemote
 #Region "Realtime Prices"
 
 
-    Public Property BridgeTraderLink() As BridgeTraderInterfaces.IBridgeTrader Implements IFxBPricesRemote2.BridgeTraderLink
+    Public Property BridgeTraderLink() As BridgeTraderInterfaces.IBridgeTrader Implements IGarroVex2.BridgeTraderLink
         Get
             Return _bridgeTrader
         End Get
@@ -292,7 +336,7 @@ Partial Public Class CPricesRemote
         End Set
     End Property
 
-    Public ReadOnly Property Calendar() As IFXCalendar Implements IFxBPricesRemote2.Calendar
+    Public ReadOnly Property Calendar() As IFXCalendar Implements IGarroVex2.Calendar
         Get
             ' Reading the calendar before it is set throws instead of returning Nothing.
             If _calendar Is Nothing Then Throw New Exception("Calendar not ready")
@@ -375,7 +419,7 @@ Partial Public Class CPricesRemote
     End Sub
 
 
-    Public Property ThrottleDefault_ms() As Integer Implements IFxBPricesRemote2.ThrottleDefault_ms
+    Public Property ThrottleDefault_ms() As Integer Implements IGarroVex2.ThrottleDefault_ms
         Get
             Return _throttleDefault
         End Get
@@ -385,7 +429,7 @@ Partial Public Class CPricesRemote
         End Set
     End Property
 
-    Public Property ThrottleSymbolUpdates_ms(ByVal SymbolTwoChar As String) As Integer Implements IFxBPricesRemote2.ThrottleSymbolUpdates_ms
+    Public Property ThrottleSymbolUpdates_ms(ByVal SymbolTwoChar As String) As Integer Implements IGarroVex2.ThrottleSymbolUpdates_ms
         Get
             Dim Value As Integer
 
@@ -406,10 +450,53 @@ Partial Public Class CPricesRemote
 
 #Region "Historical Data"
 
+    ''' <summary>The SQL sent to the data host; its reply as text.</summary>
+    Private Function RStr(ByVal sql As String) As String
+        Return QueryDataString(_accountPrefix & "sql?query=" & Uri.EscapeDataString(sql), False)
+    End Function
+
+    ''' <summary>HTTP GET of the url; the reply is read asynchronously and returned as text.</summary>
+    Private Function QueryDataString(ByVal url As String, ByVal keepAlive As Boolean) As String
+        Dim state As New HttpReadState
+        state.Request = CType(Net.WebRequest.Create(url), Net.HttpWebRequest)
+        state.Request.KeepAlive = keepAlive
+        state.Request.BeginGetResponse(AddressOf OnDataResponse, state)
+        Threading.SpinWait.SpinUntil(Function() state.IsFinished)
+        If state.Failure IsNot Nothing Then Throw state.Failure
+        Return state.TextBuilder.ToString()
+    End Function
+
+    Private Sub OnDataResponse(ByVal result As IAsyncResult)
+        Dim state As HttpReadState = CType(result.AsyncState, HttpReadState)
+        Try
+            state.ResponseStream = state.Request.EndGetResponse(result).GetResponseStream()
+            state.ResponseStream.BeginRead(state.Buffer, 0, state.Buffer.Length, AddressOf OnDataRead, state)
+        Catch ex As Exception
+            state.Failure = ex
+            state.IsFinished = True
+        End Try
+    End Sub
+
+    Private Sub OnDataRead(ByVal result As IAsyncResult)
+        Dim state As HttpReadState = CType(result.AsyncState, HttpReadState)
+        Try
+            Dim count As Integer = state.ResponseStream.EndRead(result)
+            If count > 0 Then
+                Dim chars(state.Buffer.Length) As Char
+                state.TextBuilder.Append(chars, 0, state.CharDecoder.GetChars(state.Buffer, 0, count, chars, 0))
+                state.ResponseStream.BeginRead(state.Buffer, 0, state.Buffer.Length, AddressOf OnDataRead, state)
+                Return
+            End If
+            state.ResponseStream.Close()
+        Catch ex As Exception
+            state.Failure = ex
+        End Try
+        state.IsFinished = True
+    End Sub
 
 #End Region
 
-    Public ReadOnly Property HostUsed() As String Implements IFxBPricesRemote2.HostUsed
+    Public ReadOnly Property HostUsed() As String Implements IGarroVex2.HostUsed
         Get
             Return ConnectedHost
         End Get

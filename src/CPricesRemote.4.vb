@@ -107,6 +107,8 @@ Partial Public Class CPricesRemote
         ''' still decodes correctly.
         ''' </summary>
         Public CharDecoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder()
+        ''' <summary>What stopped the request or the read, if anything did.</summary>
+        Public Failure As Exception
     End Class
 
     Private Sub ProcessPendingUpdates(ByVal args As SynchronizerNS.MibeVanThreadTimer.TimerCallbackArgs)
@@ -224,8 +226,35 @@ Partial Public Class CPricesRemote
         Return MyBase.cbServerBatchUpdate(events)
     End Function
 
+    ''' <summary>A price text "bid~ask" from the server, stored in the symbol's live prices.</summary>
+    Public Sub cbPriceUpdate(ByVal symbol As String, ByVal data As String) Implements MelneVioInterfaces.IPricesServerCallbacks.cbPriceUpdate
+        Dim ccp As ICompanyPrices = GetOrCreateCompanyPrices(symbol, True)
+        Dim info As ISymbol = GetAllSymbols()(symbol)
+        Dim fields As String() = Split(data, "~")
+        ccp.Prices.Symbol = symbol
+        ccp.Prices.SymbolLongName = If(info Is Nothing, symbol, info.SymbolLongName)
+        ccp.Prices.TradeDate = Date.UtcNow
+        ccp.Prices.EntryDate = ccp.Prices.TradeDate
+        ccp.Prices.PriceData(PriceValueTypes.bid) = ParseDouble(fields(0))
+        ccp.Prices.PriceData(PriceValueTypes.ask) = ParseDouble(fields(1))
+        ApplySymbolSettings(ccp, symbol)
+        QueueSymbolUpdate(symbol, False)
+    End Sub
+
+    Public Sub cbSettingsUpdate(ByVal companyId As Integer, ByVal symbol As String, ByVal data As String) Implements MelneVioInterfaces.IPricesServerCallbacks.cbSettingsUpdate
+        Dim ccp As ICompanyPrices = GetOrCreateCompanyPrices(symbol, True)
+        ccp.Settings = data
+        ApplySymbolSettings(ccp, symbol)
+        QueueSymbolUpdate(symbol, True)
+    End Sub
+
+    ''' <summary>The prices server's object; Nothing before Connect.</summary>
+    Private Function RemoteServer() As IMelneVioCGI
+        Return CType(MyBase.ServerObject, IMelneVioCGI)
+    End Function
+
     Protected Overrides Sub AttachClientToServer()
-        GetPricesServer().AttachClient(MyBase.SessionID, True, True, MyBase.ClientCallbackName)
+        RemoteServer().AttachClient(MyBase.SessionID, True, True, MyBase.ClientCallbackName)
     End Sub
 
     Protected Overrides Sub ConnectedToServer()

@@ -1,8 +1,8 @@
-Imports FxBPricesInterfaces
-Imports FxBRemotingClient
-Imports FxBPrices.FxBPricesLib
+Imports MelneVioInterfaces
+Imports MibeVanRemotingClient
+Imports MelneVio.MelneVioLib
 Imports Belikov.Common.ThreadProcessing
-Imports FxBPrices.CModuleHelpers
+Imports MelneVio.CModuleHelpers
 Imports Belikov.Common
 Imports Belikov.GenuineChannels.Logging
 Imports Belikov.GenuineChannels.TransportContext
@@ -10,7 +10,7 @@ Imports System.Runtime.CompilerServices
 Imports MidebexLogger
 
 Partial Public Class CPricesRemote
-    Inherits FxBRemotingClient.FxBRemotingClient
+    Inherits MibeVanRemotingClient.MibeVanRemotingClient
 
     Private _subscriptions As Dictionary(Of String, SubscriptionEntry)
     Private _isDisconnected As Boolean

@@ -123,6 +123,13 @@ Partial Public Class CPricesRemote
         Return Me.AccountOptionQuoteRange(Nothing, Symbol, optionType, Nothing, tenor, Nothing)
     End Function
 
+    ''' <summary>The symbol's live prices; Nothing for a symbol that has none.</summary>
+    Default Public ReadOnly Property AccountCompanyPrices(ByVal Symbol As String) As ICompanyPrices
+        Get
+            Return GetOrCreateCompanyPrices(Symbol, False)
+        End Get
+    End Property
+
     Default Public ReadOnly Property AccountCompanyPrices(ByVal AccountNumber As String, ByVal Symbol As String) As ICompanyPrices Implements IGarroVex2.AccountCompanyPrices
         Get
             ' Without a date, this indexer always reads live prices.
@@ -148,6 +155,15 @@ Partial Public Class CPricesRemote
             Return retVal
         End Get
     End Property
+
+    ''' <summary>The last row of the symbol's time series at or before the date; Nothing when there is none.</summary>
+    Private Function GetHistoryPrices(ByVal Symbol As String, ByVal dateRequested As Date) As ICompanyPrices
+        Dim series As ICompanyPricesCollection = GetTimeSeries(Symbol, TimePeriods.tp1min, 1, Date.MinValue, dateRequested)
+        For index As Integer = series.Count To 1 Step -1
+            If series(index).Prices.TradeDate <= dateRequested Then Return series(index)
+        Next
+        Return Nothing
+    End Function
 
     Private Function GetOrCreateCompanyPrices(ByVal symbol As String, ByVal createIfMissing As Boolean) As ICompanyPrices
         Dim syncCompanyPrices As ICompanyPrices    'the prices object for the synchronizer
@@ -187,7 +203,7 @@ Partial Public Class CPricesRemote
                     ' The cast requires every stored entry to be a CCompanyPrices.
                     CType(kvp.Value, CCompanyPrices).CleanOldCaches(maxAge, message)
                     If Not String.IsNullOrEmpty(message) Then
-                        WriteLogEntry(String.Concat("", kvp.Key, "", message), MidebexLogger.LogLevel.Warning)
+                        WriteEntry(String.Concat("", kvp.Key, "", message), MidebexLogger.LogLevel.Warning)
                     End If
                 Next
             End SyncLock
