@@ -98,7 +98,7 @@ Partial Public Class CPricesRemote
         substr2 = ReadConfigValue(Allsymboldata.Prices.SymbolLongName)
         If Len(substr2) = 0 Then Throw New Exception("CPrices Failed to find ")
 
-        getDataStr = _accountPrefix & ""
+        getDataStr = _accountPrefix & "series?rate="
         getDataStr = getDataStr & substr2 & ""
 
         Select Case tm
@@ -126,10 +126,10 @@ Partial Public Class CPricesRemote
                 getDataStr &= ""
         End Select
 
-        getDataStr = getDataStr & "" & CStr(rnds)
+        getDataStr = getDataStr & "&bars=" & CStr(rnds)
 
         If IncludeBidAndAskForSpreadHistory Then
-            getDataStr = getDataStr & "" & fromdate.ToString("yyyyMMdd'T'HH:mm:ss.fff") & "" & todate.ToString("yyyyMMdd'T'HH:mm:ss.fff")
+            getDataStr = getDataStr & "&from=" & fromdate.ToString("yyyyMMdd'T'HH:mm:ss.fff") & "&to=" & todate.ToString("yyyyMMdd'T'HH:mm:ss.fff")
         End If
 
         getDataStr &= ""
@@ -138,8 +138,8 @@ Partial Public Class CPricesRemote
         RData = QueryDataString(getDataStr, False)
         WriteEntry("getDataRStr time delay is   " & MyBase.timeDelay(sTimeStamp), MidebexLogger.LogLevel.LOG_LEVEL_INFO)
 
-        ms_ = InStr(RData, "")
-        me_ = InStr(RData, "")
+        ms_ = InStr(RData, "<rows>")
+        me_ = InStr(RData, "</rows>")
 
         ' The reply must be non-empty and contain both markers, or nothing is parsed.
         If Len(RData) = 0 Or ms_ = 0 Or me_ = 0 Then Throw New Exception("")
@@ -156,7 +156,7 @@ Partial Public Class CPricesRemote
             sr0 = sr.ReadLine
             ' The end check runs before parsing and the start check after it, so neither marker
             ' line is parsed as a record.
-            If InStr(sr0, "") > 0 Then FirstRead = False
+            If InStr(sr0, "</rows>") > 0 Then FirstRead = False
 
             If FirstRead Then
                 retVal = Split(sr0, "~!@")
@@ -220,7 +220,7 @@ Partial Public Class CPricesRemote
                 End If
             End If
 
-            If InStr(sr0, "") > 0 Then FirstRead = True
+            If InStr(sr0, "<rows>") > 0 Then FirstRead = True
 
         Loop
 

@@ -1,11 +1,8 @@
-Imports System.Runtime.CompilerServices
-Imports MelneVioInterfaces
-
 Namespace MelneVioLib
 
     ''' <summary>Dictionary access under the dictionary's ICollection.SyncRoot.</summary>
     Public Module ThreadedDictionaryExtensions
-        <Extension()>
+        <Runtime.CompilerServices.Extension()>
         Public Function GetValueThreaded(Of TKey, TValue)(ByVal table As Dictionary(Of TKey, TValue), ByVal key As TKey, ByVal defaultValue As TValue) As TValue
             Dim value As TValue = Nothing
             SyncLock CType(table, ICollection).SyncRoot
@@ -14,14 +11,14 @@ Namespace MelneVioLib
             Return defaultValue
         End Function
 
-        <Extension()>
+        <Runtime.CompilerServices.Extension()>
         Public Sub SetValueThreaded(Of TKey, TValue)(ByVal table As Dictionary(Of TKey, TValue), ByVal key As TKey, ByVal value As TValue)
             SyncLock CType(table, ICollection).SyncRoot
                 table(key) = value
             End SyncLock
         End Sub
 
-        <Extension()>
+        <Runtime.CompilerServices.Extension()>
         Public Sub ClearThreaded(Of TKey, TValue)(ByVal table As Dictionary(Of TKey, TValue))
             SyncLock CType(table, ICollection).SyncRoot
                 table.Clear()

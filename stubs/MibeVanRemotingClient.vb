@@ -1,11 +1,9 @@
 ' Stand-in for the remoting client library. There is no network channel: servers and clients are
 ' published in-process under a name, and Connect reaches the server published under the host name.
-Imports System.Collections.Concurrent
-
 Namespace MibeVanRemotingClient
 
     Public MustInherit Class MibeVanRemotingClient
-        Private Shared ReadOnly _published As New ConcurrentDictionary(Of String, Object)
+        Private Shared ReadOnly _published As New Collections.Concurrent.ConcurrentDictionary(Of String, Object)
 
         Private _server As Object
 

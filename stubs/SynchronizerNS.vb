@@ -1,7 +1,5 @@
 ' Stand-in for the synchronizer library: a timer that runs its callback on its own thread and a
 ' scheduler over the .NET thread pool.
-Imports System.Threading
-
 Namespace SynchronizerNS
 
     Public Class MibeVanThreadTimer
@@ -12,11 +10,11 @@ Namespace SynchronizerNS
 
         Public Delegate Sub TimerCallback(ByVal args As TimerCallbackArgs)
 
-        Private ReadOnly _signal As New AutoResetEvent(False)
+        Private ReadOnly _signal As New Threading.AutoResetEvent(False)
 
         Public Sub New(ByVal callback As TimerCallback, ByVal dueTime_ms As Integer)
             Dim args As New TimerCallbackArgs With {.nextDueTime_ms = dueTime_ms}
-            Dim worker As New Thread(Sub()
+            Dim worker As New Threading.Thread(Sub()
                                          Do
                                              _signal.WaitOne(args.nextDueTime_ms)
                                              callback(args)
@@ -33,8 +31,8 @@ Namespace SynchronizerNS
     End Class
 
     Public Class MibeVanThreadPoolScheduler
-        Public Sub QueueUserWorkItem(ByVal callback As WaitCallback, ByVal state As Object)
-            ThreadPool.QueueUserWorkItem(callback, state)
+        Public Sub QueueUserWorkItem(ByVal callback As Threading.WaitCallback, ByVal state As Object)
+            Threading.ThreadPool.QueueUserWorkItem(callback, state)
         End Sub
     End Class
 
