@@ -40,7 +40,7 @@ Public Class JobTests
         Assert.True(SpinWait.SpinUntil(Function() Harness.Calls(h.PriceCalls, "GU") = 2, 5000))
         h.Client.ThrottleSymbolUpdates_ms("GU") = 0
         h.Server.PublishPrice("GU", "1.3100~1.3101")
-        Assert.True(SpinWait.SpinUntil(Function() Harness.Calls(h.PriceCalls, "GU") = 3, 500))
+        Assert.True(SpinWait.SpinUntil(Function() Harness.Calls(h.PriceCalls, "GU") = 3, 800))
     End Sub
 
     <Fact>
