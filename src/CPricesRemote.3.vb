@@ -166,12 +166,12 @@ Partial Public Class CPricesRemote
 
                     retVal(0) = Replace(retVal(0), "-", "/")
                     ' After the dashes are replaced, fields 0 to 4 are year, month, day, hour and
-                    ' minute. Seconds and milliseconds are read only when present.
+                    ' minute. Seconds and milliseconds are read only when present, else they are zero.
                     retval1 = Split(retVal(0), "  ")
 
-                    secStr = ""
+                    secStr = "0"
                     If retval1.Length >= 6 Then secStr = retval1(5)
-                    msStr = ""
+                    msStr = "0"
                     If retval1.Length >= 7 Then msStr = retval1(6)
 
                     Dim xa As DateTime = New DateTime(CInt(retval1(0)), CInt(retval1(1)), CInt(retval1(2)), CInt(retval1(3)), CInt(retval1(4)), CInt(secStr), CInt(msStr))
@@ -435,13 +435,17 @@ Partial Public Class CPricesRemote
 
             ' Symbols without their own throttle use the current default, so changing the default
             ' affects them all.
-            If _symbolThrottles.TryGetValue(SymbolTwoChar, Value) = False Then Value = ThrottleDefault_ms
+            SyncLock _lockObject
+                If _symbolThrottles.TryGetValue(SymbolTwoChar, Value) = False Then Value = ThrottleDefault_ms
+            End SyncLock
             Return Value
         End Get
         Set(ByVal Value As Integer)
 
 
-            _symbolThrottles(SymbolTwoChar) = Value
+            SyncLock _lockObject
+                _symbolThrottles(SymbolTwoChar) = Value
+            End SyncLock
             _updateTimer.signalRun()
         End Set
     End Property

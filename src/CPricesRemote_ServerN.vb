@@ -15,7 +15,8 @@ Partial Public Class CPricesRemote
         , ByVal ExpirationDate As Date?, ByVal tenor As String _
         , ByVal dateHistoric As Date?, ByVal strategy As OptionStrategies, ByVal barrier As Double?) As IOptionQuote
         Dim retVal As IOptionQuote = Nothing
-        ' Returns Nothing when no prices exist for the symbol at the requested time.
+        ' Returns Nothing when no prices exist for the symbol at the requested time, or when the
+        ' strategy is neither None nor KnockOut.
         Dim cp As ICompanyPrices = Me(AccountNumber, Symbol, dateHistoric)
         If cp IsNot Nothing Then
             If strategy <> OptionStrategies.None Then
@@ -27,6 +28,7 @@ Partial Public Class CPricesRemote
             Else
                 retVal = New COptionQuote(cp, dateHistoric)
             End If
+            If retVal Is Nothing Then Return retVal
 
             retVal.OptionType = optionType
             retVal.StrikePrice = strikePrice

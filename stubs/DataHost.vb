@@ -1,6 +1,7 @@
 ' Stand-in for the data host: an HttpListener on 127.0.0.1 at the port it is given. It serves
 ' data/CurrencyDefs.xml and answers a time-series query from data/series.txt: the table's rows
-' inside the dates, the last N of them, between a <rows> and a </rows> line.
+' inside the dates, the last N of them, between a <rows> and a </rows> line. A time stored without
+' seconds is sent without seconds and milliseconds, as minute bars are.
 Namespace StandInServers
 
     Public Class DataHost
@@ -53,7 +54,8 @@ Namespace StandInServers
             Dim rows = From line In IO.File.ReadLines(IO.Path.Combine(_folder, "series.txt"))
                        Let fields = line.Split(","c)
                        Where fields(0) = query("rate")
-                       Select Time = DateTime.ParseExact(fields(1), "yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), Prices = fields.Skip(2)
+                       Select Time = DateTime.ParseExact(fields(1), {"yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None),
+                              Stamp = If(fields(1).Length > 16, "yyyy  MM  dd  HH  mm  ss  fff", "yyyy  MM  dd  HH  mm"), Prices = fields.Skip(2)
             If query("from") IsNot Nothing Then
                 Dim first As DateTime = DateTime.ParseExact(query("from"), DateForm, Globalization.CultureInfo.InvariantCulture)
                 Dim last As DateTime = DateTime.ParseExact(query("to"), DateForm, Globalization.CultureInfo.InvariantCulture)
@@ -61,7 +63,7 @@ Namespace StandInServers
             End If
             Dim reply As New Text.StringBuilder("<rows>" & vbLf)
             For Each row In rows.TakeLast(CInt(query("bars")))
-                reply.Append(row.Time.ToString("yyyy  MM  dd  HH  mm  ss  fff") & "~!@" & String.Join("~!@", row.Prices) & vbLf)
+                reply.Append(row.Time.ToString(row.Stamp) & "~!@" & String.Join("~!@", row.Prices) & vbLf)
             Next
             Return reply.Append("</rows>" & vbLf).ToString()
         End Function

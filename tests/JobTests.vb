@@ -84,6 +84,7 @@ Public Class JobTests
         Dim knockout As COptionQuoteKnockout = h.Client.AccountOptionQuote("ACC-1", "EURUSD", mibevanOptionType.Put, 1.05, Nothing, "1M", Nothing, OptionStrategies.KnockOut, 1.0)
         Assert.Equal(1.0, knockout.Barrier)
         Assert.Equal(1.05, knockout.StrikePrice)
+        Assert.Null(h.Client.AccountOptionQuote("ACC-1", "EURUSD", mibevanOptionType.Put, 1.05, Nothing, "1M", Nothing, CType(2, OptionStrategies), Nothing))
     End Sub
 
     <Fact>
@@ -94,6 +95,9 @@ Public Class JobTests
         Assert.Equal(New Date(2026, 12, 6), last(2).Prices.TradeDate)
         Dim inside As ICompanyPricesCollection = h.Client.GetTimeSeries("EURUSD", TimePeriods.tp1day, 10, New Date(2026, 12, 2), New Date(2026, 12, 4))
         Assert.Equal({2, 3, 4}, Enumerable.Range(1, inside.Count).Select(Function(i) inside(i).Prices.TradeDate.Day))
+        ' A minute bar comes without seconds and milliseconds.
+        Dim minute As ICompanyPricesCollection = h.Client.GetTimeSeries("EURUSD", TimePeriods.tp1min, 10, New Date(2026, 11, 30), New Date(2026, 11, 30, 23, 59, 30))
+        Assert.Equal(New Date(2026, 11, 30, 23, 59, 0), minute(1).Prices.TradeDate)
         Dim account As ICompanyPricesCollection = h.Client.AccountTimeSeries("ACC-1", "GBPUSD", TimePeriods.tp1day, 1)
         Assert.Equal({1.266, 1.268, 1.263}, {Harness.Bid(account(1)), account(1).Prices.PriceData(PriceValueTypes.high), account(1).Prices.PriceData(PriceValueTypes.low)})
         Assert.Equal("<Date></Date><Bid></Bid><Ask></Ask><High></High><Low></Low><Vol></Vol><Lot></Lot>" & Environment.NewLine &
