@@ -18,7 +18,8 @@ Partial Public Class CPricesRemote
 
 #Region "XML Definitions"
     ''' <summary>
-    ''' The definitions file is loaded once, lazily, under _syncRoot. Returns "" when no Rate
+    ''' The definitions file is loaded once, lazily, under _syncRoot; a load that fails is tried
+    ''' again on the next lookup. Returns "" when no Rate
     ''' with the key exists.
     ''' </summary>
     Private Function ReadConfigValue(ByVal rateName As String) As String
@@ -26,8 +27,9 @@ Partial Public Class CPricesRemote
         SyncLock _syncRoot
             If _configDocument Is Nothing Then
                 Dim strPath = _accountPrefix + "CurrencyDefs.xml"
-                _configDocument = New XmlDocument
-                _configDocument.Load(strPath)
+                Dim document As New XmlDocument
+                document.Load(strPath)
+                _configDocument = document
             End If
         End SyncLock
         If _configDocument IsNot Nothing Then
