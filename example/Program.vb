@@ -18,13 +18,7 @@ Module Program
         Dim port As Integer = DataHost.FreePort()
         Dim host As New DataHost(port)
         Dim server As New PricesServer("prices.example")
-        server.AddSymbol(Integer.MinValue, "EU", "EURUSD")
-        server.AddSymbol(Integer.MinValue, "GU", "GBPUSD")
-        server.AddSymbol(Integer.MinValue, "UJ", "USDJPY")
-        server.AddSymbol(Company, "EU", "EURUSD")
-        server.PublishPrice("EU", "1.0850~1.0850")
-        server.PublishPrice("GU", "1.2700~1.2701")
-        server.PublishSettings(Company, "EU", "Spread=0.0002")
+        server.AddSample(Company)
 
         Dim client As New CPricesRemote("http://127.0.0.1:" & port & "/",
                                         Sub(symbol) Console.WriteLine("  price handler: " & symbol),

@@ -25,6 +25,21 @@ Namespace StandInServers
             End SyncLock
         End Sub
 
+        ''' <summary>
+        ''' The sample that the example and the tests start from, matching data/: EURUSD (EU) in the
+        ''' general and the company's list with company settings, GBPUSD (GU) in the general list,
+        ''' USDJPY (UJ) in the general list with no price (and no currency definition in data/).
+        ''' </summary>
+        Public Sub AddSample(ByVal companyID As Integer)
+            AddSymbol(Integer.MinValue, "EU", "EURUSD")
+            AddSymbol(Integer.MinValue, "GU", "GBPUSD")
+            AddSymbol(Integer.MinValue, "UJ", "USDJPY")
+            AddSymbol(companyID, "EU", "EURUSD")
+            PublishPrice("EU", "1.0850~1.0850")
+            PublishPrice("GU", "1.2700~1.2701")
+            PublishSettings(companyID, "EU", "Spread=0.0002")
+        End Sub
+
         ''' <summary>The price text is "bid~ask".</summary>
         Public Sub PublishPrice(ByVal symbol As String, ByVal text As String)
             SyncLock _prices

@@ -1,7 +1,6 @@
 ''' <summary>
-''' Joins a CPricesRemote to its own prices server and data host on 127.0.0.1, as the example does:
-''' EURUSD (EU) in the general and the company's list with company settings, GBPUSD (GU) in the
-''' general list, USDJPY (UJ) in the general list with no price and no currency definition.
+''' Joins a CPricesRemote to its own prices server, with the stand-in's sample, and data host on
+''' 127.0.0.1, as the example does.
 ''' </summary>
 Friend Class Harness
     Implements BridgeTraderInterfaces.IBridgeTrader
@@ -18,13 +17,7 @@ Friend Class Harness
     Public Sub New(Optional ByVal connect As Boolean = True)
         Dim port As Integer = DataHost.FreePort()
         Dim host As New DataHost(port)
-        Server.AddSymbol(Integer.MinValue, "EU", "EURUSD")
-        Server.AddSymbol(Integer.MinValue, "GU", "GBPUSD")
-        Server.AddSymbol(Integer.MinValue, "UJ", "USDJPY")
-        Server.AddSymbol(Company, "EU", "EURUSD")
-        Server.PublishPrice("EU", "1.0850~1.0850")
-        Server.PublishPrice("GU", "1.2700~1.2701")
-        Server.PublishSettings(Company, "EU", "Spread=0.0002")
+        Server.AddSample(Company)
         Client = New CPricesRemote("http://127.0.0.1:" & port & "/", AddressOf PriceCalls.Enqueue,
                                    Sub(symbol)
                                        SettingsCalls.Enqueue(symbol)
