@@ -237,35 +237,35 @@ Partial Public Class CPricesRemote
         Dim retVal As Boolean = False
 
         SyncLock CType(_subscriptions, ICollection).SyncRoot
-            Dim cp As SubscriptionEntry = Nothing
-            If _subscriptions.TryGetValue(symbol_, cp) Then
-                ' A symbol counts as subscribed only when bypass was requested and the entry
-                ' either has an empty key or is suppressed.
-                retVal = cp.BypassRequested AndAlso (cp.Key.Length = 0 OrElse (cp.Key.Length > 0 AndAlso cp.IsSuppressed))
+            Dim entry As SubscriptionEntry = Nothing
+            If _subscriptions.TryGetValue(symbol_, entry) Then
+                ' A symbol counts as subscribed only when its price is and, for an entry with a
+                ' company key, its settings are as well.
+                retVal = entry.PriceSubscribed AndAlso (entry.Key.Length = 0 OrElse (entry.Key.Length > 0 AndAlso entry.SettingsSubscribed))
             End If
         End SyncLock
         Return retVal
     End Function
 
     Private Sub SubscribeSymbol2(ByVal Symbol As String)
-        ' Subscribes with an empty bank code.
+        ' Subscribes with an empty company key.
         AddSubscription("", Symbol)
     End Sub
 
-    Private Sub AddSubscription(ByVal bankCode As String, ByVal symbol As String)
+    Private Sub AddSubscription(ByVal companyKey As String, ByVal symbol As String)
         Dim symbol_ As String = ResolveSymbolAlias(symbol)
 
-        Dim cp As SubscriptionEntry = Nothing
+        Dim entry As SubscriptionEntry = Nothing
         SyncLock CType(_subscriptions, ICollection).SyncRoot
-            ' An existing entry is reused, keeping its original bank code. A new entry is created
+            ' An existing entry is reused, keeping its original company key. A new entry is created
             ' only when the resolved symbol has none.
-            cp = _subscriptions.GetValueThreaded(symbol_, New SubscriptionEntry(bankCode, symbol_))
-            _subscriptions.SetValueThreaded(symbol_, cp)
-            ' IsExpired marks the entry as already queued. Repeated subscriptions for the same
-            ' symbol queue ProcessSubscription only once until the flag is cleared elsewhere.
-            If Not cp.IsExpired Then
-                cp.IsExpired = True
-                _scheduler.QueueUserWorkItem(AddressOf Me.ProcessSubscription, cp)
+            entry = _subscriptions.GetValueThreaded(symbol_, New SubscriptionEntry(companyKey, symbol_))
+            _subscriptions.SetValueThreaded(symbol_, entry)
+            ' Repeated subscriptions for the same symbol queue ProcessSubscription only once, until
+            ' RecordAttempt clears IsQueued.
+            If Not entry.IsQueued Then
+                entry.IsQueued = True
+                _scheduler.QueueUserWorkItem(AddressOf Me.ProcessSubscription, entry)
             End If
         End SyncLock
     End Sub
@@ -274,8 +274,8 @@ Partial Public Class CPricesRemote
         SyncLock CType(_subscriptions, ICollection).SyncRoot
 
             ' Entries are reset but not removed, so later subscriptions reuse them.
-            For Each cp As SubscriptionEntry In _subscriptions.Values
-                cp.Reset()
+            For Each entry As SubscriptionEntry In _subscriptions.Values
+                entry.Reset()
             Next
         End SyncLock
     End Sub

@@ -62,29 +62,29 @@ Partial Public Class CPricesRemote
         If Not _isDisconnected Then
 
             Try
-                Dim contains_change As Boolean = False
+                Dim retry_due As Boolean = False
                 If Subscribed Then
-                    contains_change = False
+                    retry_due = False
                     ' The dictionary is walked under its ICollection.SyncRoot, so other code
                     ' locking that root cannot change it mid-enumeration.
                     SyncLock DirectCast(_subscriptions, ICollection).SyncRoot
-                        For Each ri As SubscriptionEntry In _subscriptions.Values
+                        For Each entry As SubscriptionEntry In _subscriptions.Values
                             ' A per-entry Try lets one failing entry not stop the check of the
                             ' rest.
                             Try
-                                With ri
+                                With entry
                                     If DateTime.UtcNow >= .ExpiresAt Then
                                         If Not _isDisconnected Then
-                                            If Not .IsSuppressed Or Not .BypassRequested Then
-                                                contains_change = True
+                                            If Not .SettingsSubscribed Or Not .PriceSubscribed Then
+                                                retry_due = True
                                             End If
-                                            If Not .IsExpired Then
-                                                If Not .IsSuppressed Or Not .BypassRequested Then
-                                                    ' IsExpired is set before queueing, so later ticks
+                                            If Not .IsQueued Then
+                                                If Not .SettingsSubscribed Or Not .PriceSubscribed Then
+                                                    ' IsQueued is set before queueing, so later ticks
                                                     ' skip this entry while the flag stays set and it is
                                                     ' never queued twice for one expiry.
-                                                    .IsExpired = True
-                                                    _scheduler.QueueUserWorkItem(AddressOf ProcessSubscription, ri)
+                                                    .IsQueued = True
+                                                    _scheduler.QueueUserWorkItem(AddressOf ProcessSubscription, entry)
                                                 End If
                                             End If
                                         End If
@@ -118,14 +118,14 @@ Partial Public Class CPricesRemote
                         Dim restart_streams As Boolean = True
                         ' A restart needs a non-empty set under Integer.MinValue and, when a
                         ' trader is attached, a non-empty set for its CompanyID as well.
-                        Dim changed_symbols As ISymbolCollection = GetSubscribedSymbols(Integer.MinValue)
-                        Dim fullset_symbol As ISymbolCollection = Nothing
+                        Dim general_symbols As ISymbolCollection = GetSubscribedSymbols(Integer.MinValue)
+                        Dim company_symbols As ISymbolCollection = Nothing
                         Dim companyID As Integer = Integer.MinValue
-                        If changed_symbols IsNot Nothing AndAlso changed_symbols.Count() > 0 Then
+                        If general_symbols IsNot Nothing AndAlso general_symbols.Count() > 0 Then
                             If _bridgeTrader IsNot Nothing Then
                                 companyID = _bridgeTrader.CompanyID
-                                fullset_symbol = GetSubscribedSymbols(companyID)
-                                If fullset_symbol Is Nothing OrElse fullset_symbol.Count() = 0 Then
+                                company_symbols = GetSubscribedSymbols(companyID)
+                                If company_symbols Is Nothing OrElse company_symbols.Count() = 0 Then
                                     restart_streams = False
                                 End If
                             End If
@@ -141,8 +141,8 @@ Partial Public Class CPricesRemote
                                 ' the config load, so a reload and a resubscribe never
                                 ' overlap.
                                 _symbolCollections.ClearThreaded()
-                                ResubscribeSymbols(changed_symbols, Integer.MinValue)
-                                ResubscribeSymbols(fullset_symbol, companyID)
+                                ResubscribeSymbols(general_symbols, Integer.MinValue)
+                                ResubscribeSymbols(company_symbols, companyID)
                             End SyncLock
                         Else
                             WriteEntry(String.Format(" LUb"" ""eFEKdGXRyCRD  xSJJpp{FdvMRtmol{0}m liNIWUlyUQgIIgeMTUxYTJBUVVYtrjBlX{1} "" cVRjOolcqClJgiYTZnaaDtwmFQBwz", 300, DateTime.UtcNow), MidebexLogger.LogLevel.Errors)
@@ -156,9 +156,9 @@ Partial Public Class CPricesRemote
                     CleanExpiredSubscriptions(300000)
                 End If
 
-                ' Poll again after 1 second while some entry has expired, otherwise every 30
-                ' seconds.
-                If contains_change Then
+                ' Poll again after 1 second while some entry is due for a retry, otherwise every
+                ' 30 seconds.
+                If retry_due Then
                     next_interval = 1000
                 Else
                     next_interval = 30000

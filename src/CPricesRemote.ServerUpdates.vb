@@ -17,23 +17,23 @@ Partial Public Class CPricesRemote
 
     Private Class SubscriptionEntry
         Public ReadOnly Key As String
-        Public ReadOnly Source As String
-        Public IsExpired As Boolean
+        Public ReadOnly Symbol As String
+        Public IsQueued As Boolean
 
         Private _attemptCount As Int32 = 0
-        Private _isForced As Boolean = False
-        Private _bypassFlag As Boolean = False
+        Private _settingsSubscribed As Boolean = False
+        Private _priceSubscribed As Boolean = False
         Private _expiresAt As Date = Date.UtcNow
 
-        Public Sub New(ByVal sCurrencyPair As String, ByVal sCurrencySymbol As String)
+        Public Sub New(ByVal companyKey As String, ByVal symbol As String)
             MyBase.New()
-            ' A null pair is stored as an empty Key, so Key is never Nothing.
-            If String.IsNullOrEmpty(sCurrencyPair) Then
+            ' A null company key is stored as an empty Key, so Key is never Nothing.
+            If String.IsNullOrEmpty(companyKey) Then
                 Me.Key = ""
             Else
-                Me.Key = sCurrencyPair
+                Me.Key = companyKey
             End If
-            Me.Source = sCurrencySymbol
+            Me.Symbol = symbol
         End Sub
 
         Public ReadOnly Property ExpiresAt() As DateTime
@@ -42,19 +42,19 @@ Partial Public Class CPricesRemote
             End Get
         End Property
 
-        Public Sub RecordAttempt(ByVal bLocalInDataValid As Boolean, ByVal bLocalOutDataValid As Boolean)
+        Public Sub RecordAttempt(ByVal settingsSubscribed As Boolean, ByVal priceSubscribed As Boolean)
             Me._attemptCount += 1
 
-            Me._isForced = bLocalInDataValid
-            Me._bypassFlag = bLocalOutDataValid
+            Me._settingsSubscribed = settingsSubscribed
+            Me._priceSubscribed = priceSubscribed
 
             ' Once there have been more than 10 attempts, any attempt with either flag False
-            ' moves the expiry to 60 seconds from now. For example, an 11th attempt with an
-            ' invalid input does this.
-            If (Not bLocalInDataValid Or Not bLocalOutDataValid) And Me._attemptCount > 10 Then
+            ' moves the expiry to 60 seconds from now. For example, an 11th attempt with the
+            ' settings not subscribed does this.
+            If (Not settingsSubscribed Or Not priceSubscribed) And Me._attemptCount > 10 Then
                 Me._expiresAt = Date.UtcNow.AddSeconds(60)
             End If
-            Me.IsExpired = False
+            Me.IsQueued = False
         End Sub
 
         ''' <summary>
@@ -62,26 +62,26 @@ Partial Public Class CPricesRemote
         ''' </summary>
         Public Sub Reset()
             Me._attemptCount = 0
-            Me._isForced = False
-            Me._bypassFlag = False
+            Me._settingsSubscribed = False
+            Me._priceSubscribed = False
         End Sub
 
         ''' <summary>
-        ''' An entry with an empty Key always counts as suppressed.
+        ''' An entry with an empty Key needs no company settings, so it always counts as subscribed to them.
         ''' </summary>
-        Public ReadOnly Property IsSuppressed() As Boolean
+        Public ReadOnly Property SettingsSubscribed() As Boolean
             Get
                 If Not String.IsNullOrEmpty(Me.Key) Then
-                    Return Me._isForced
+                    Return Me._settingsSubscribed
                 End If
 
                 Return True
             End Get
         End Property
 
-        Public ReadOnly Property BypassRequested() As Boolean
+        Public ReadOnly Property PriceSubscribed() As Boolean
             Get
-                Return Me._bypassFlag
+                Return Me._priceSubscribed
             End Get
         End Property
 

@@ -19,27 +19,27 @@ Partial Public Class CPricesRemote
     ''' Takes one queued SubscriptionEntry as Object; a null entry returns before anything is timed
     ''' or logged.
     ''' </summary>
-    Private Sub ProcessSubscription(ByVal [as] As Object)
-        Dim x As SubscriptionEntry = [as]
+    Private Sub ProcessSubscription(ByVal state As Object)
+        Dim entry As SubscriptionEntry = state
 
-        Dim y As MidebexLogger.Benchmarker = New MidebexLogger.Benchmarker
+        Dim benchmark As MidebexLogger.Benchmarker = New MidebexLogger.Benchmarker
 
-        Dim bPriceReady As Boolean = False
         Dim bSettingsReady As Boolean = False
+        Dim bPriceReady As Boolean = False
 
         Dim sStatus As String = ""
 
-        If x Is Nothing Then Return
+        If entry Is Nothing Then Return
 
-        y.Mark(s(20136))
+        benchmark.Mark(s(20136))
 
         Try
-            Dim fullName As String = x.Source
+            Dim fullName As String = entry.Symbol
 
-            ' A failed or throwing symbol lookup is ignored, so the status keeps the raw Source as
+            ' A failed or throwing symbol lookup is ignored, so the status keeps the raw symbol as
             ' the name.
             Try
-                Dim symbol As ISymbol = GetAllSymbols()(x.Source)
+                Dim symbol As ISymbol = GetAllSymbols()(entry.Symbol)
                 If symbol IsNot Nothing Then
                     fullName = symbol.SymbolLongName
                 End If
@@ -47,7 +47,7 @@ Partial Public Class CPricesRemote
 
             End Try
 
-            sStatus = String.Format(s(20137), fullName, If(String.IsNullOrEmpty(x.Key), "", " (subscribe for site " + x.Key + ")"))
+            sStatus = String.Format(s(20137), fullName, If(String.IsNullOrEmpty(entry.Key), "", " (subscribe for site " + entry.Key + ")"))
 
             Dim sSResult As String = Nothing
             Dim sPResult As String = Nothing
@@ -56,78 +56,78 @@ Partial Public Class CPricesRemote
             ' recorded below as not ready.
             If Not RemoteServer() Is Nothing And (Not _isDisconnected) Then
 
-                If Not String.IsNullOrEmpty(x.Key) Then
+                If Not String.IsNullOrEmpty(entry.Key) Then
 
-                    If x.IsSuppressed = False Then
+                    If entry.SettingsSubscribed = False Then
 
                         Try
-                            y.Mark(s(7236))
+                            benchmark.Mark(s(7236))
 
                             Try
-                                sSResult = RemoteServer().SubscribeCompanySettings(CInt(x.Key), x.Source)
+                                sSResult = RemoteServer().SubscribeCompanySettings(CInt(entry.Key), entry.Symbol)
                             Finally
-                                y.Mark(s(7236))
+                                benchmark.Mark(s(7236))
                             End Try
 
-                            ' An empty settings result leaves bPriceReady False, which skips the
+                            ' An empty settings result leaves bSettingsReady False, which skips the
                             ' symbol subscription.
                             If (Not String.IsNullOrEmpty(sSResult)) Then
 
-                                bPriceReady = True
+                                bSettingsReady = True
 
-                                y.Mark(s(3551))
+                                benchmark.Mark(s(3551))
 
                                 Try
-                                    cbSettingsUpdate(CInt(x.Key), x.Source, sSResult)
+                                    cbSettingsUpdate(CInt(entry.Key), entry.Symbol, sSResult)
                                 Finally
-                                    y.Mark(s(3551))
+                                    benchmark.Mark(s(3551))
                                 End Try
                             End If
                         Catch ex As Exception
-                            ' If cbSettingsUpdate throws, bPriceReady is already True, so the
+                            ' If cbSettingsUpdate throws, bSettingsReady is already True, so the
                             ' symbol subscription still runs.
                             MyBase.WriteExceptionEntry(String.Format(s(15094), sStatus), ex, MidebexLogger.LogLevel.Normal, Nothing)
                             sSResult = Nothing
                         End Try
                     Else
-                        ' A suppressed entry skips the server call but still counts as ready, so
-                        ' the symbol step goes ahead.
-                        bPriceReady = True
+                        ' Settings already subscribed skip the server call but still count as
+                        ' ready, so the symbol step goes ahead.
+                        bSettingsReady = True
                         sStatus += s(85810633)
                     End If
                 Else
-                    bPriceReady = True
+                    bSettingsReady = True
                 End If
 
-                If bPriceReady Then
+                If bSettingsReady Then
 
-                    If x.BypassRequested = False Then
+                    If entry.PriceSubscribed = False Then
 
                         Try
-                            y.Mark(s(7245))
+                            benchmark.Mark(s(7245))
                             Try
 
-                                sPResult = RemoteServer().SubscribeSymbol(x.Source)
+                                sPResult = RemoteServer().SubscribeSymbol(entry.Symbol)
 
                             Finally
-                                y.Mark(s(4069))
+                                benchmark.Mark(s(4069))
                             End Try
 
                             If (Not String.IsNullOrEmpty(sPResult)) Then
-                                bSettingsReady = True
+                                bPriceReady = True
 
-                                y.Mark(s(2569))
+                                benchmark.Mark(s(2569))
                                 Try
-                                    cbPriceUpdate(x.Source, sPResult)
+                                    cbPriceUpdate(entry.Symbol, sPResult)
                                 Finally
-                                    y.Mark(s(1659))
+                                    benchmark.Mark(s(1659))
                                 End Try
                             End If
                         Catch ex As Exception
                             MyBase.WriteExceptionEntry(String.Format(s(15094), sStatus), ex, MidebexLogger.LogLevel.Normal, Nothing)
                         End Try
                     Else
-                        bSettingsReady = True
+                        bPriceReady = True
                         sStatus += s(2056376035)
                     End If
                 End If
@@ -136,17 +136,17 @@ Partial Public Class CPricesRemote
             ' Recording the attempt and storing the entry share one lock, so others locking this
             ' SyncRoot see both or neither.
             SyncLock CType(_subscriptions, ICollection).SyncRoot
-                x.RecordAttempt(bPriceReady, bSettingsReady)
+                entry.RecordAttempt(bSettingsReady, bPriceReady)
 
-                _subscriptions.SetValueThreaded(x.Source, x)
+                _subscriptions.SetValueThreaded(entry.Symbol, entry)
             End SyncLock
 
-            If x.IsSuppressed And x.BypassRequested Then
+            If entry.SettingsSubscribed And entry.PriceSubscribed Then
 
                 sStatus += s(7459)
 
             Else
-                If x.IsSuppressed Then
+                If entry.SettingsSubscribed Then
                     sStatus += s(7410)
                 Else
                     sStatus += s(9450)
@@ -154,16 +154,16 @@ Partial Public Class CPricesRemote
 
                 ' The count is read after RecordAttempt; 1 gets no suffix, any other count such as
                 ' 3 gets s(16444).
-                Dim iRemaining As Integer = x.AttemptCount
-                sStatus += String.Format(s(7406), iRemaining, If(iRemaining = 1, "", s(16444)))
+                Dim iAttempts As Integer = entry.AttemptCount
+                sStatus += String.Format(s(7406), iAttempts, If(iAttempts = 1, "", s(16444)))
             End If
         Finally
             ' On an exception the closing mark still runs, but the summary entry below is not
             ' written.
-            y.Mark(s(20136))
+            benchmark.Mark(s(20136))
         End Try
 
-        Me.WriteEntry(String.Format(s(3143), sStatus, y.AllTagStats()), MidebexLogger.LogLevel.Normal)
+        Me.WriteEntry(String.Format(s(3143), sStatus, benchmark.AllTagStats()), MidebexLogger.LogLevel.Normal)
     End Sub
 
 

@@ -107,7 +107,7 @@ Public Class RuleTests
         Assert.True(SpinWait.SpinUntil(Function() h.Entry("UJ")?.AttemptCount > 0, 5000))
         Dim expiresAt As Reflection.FieldInfo = h.Entry("UJ").GetType().GetField("_expiresAt", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         ' USDJPY is queued and lost, GBPUSD subscribed; both expired ten minutes ago.
-        h.Entry("UJ").IsExpired = True
+        h.Entry("UJ").IsQueued = True
         expiresAt.SetValue(h.Entry("UJ"), Date.UtcNow.AddMinutes(-10))
         expiresAt.SetValue(h.Entry("GU"), Date.UtcNow.AddMinutes(-10))
         h.Field("_nextCheckTime").SetValue(h.Client, Date.UtcNow.AddSeconds(-1))
