@@ -63,45 +63,44 @@ Partial Public Class CPricesRemote
         _isActive = True
     End Sub
 
-    Private Function ParseCompanyPrices(ByVal Accountname As String, ByVal sy As String, ByVal tm As TimePeriods, ByVal rnds As Integer, ByVal fromdate As DateTime, ByVal todate As DateTime, ByVal IncludeBidAndAskForSpreadHistory As Boolean) As ICompanyPricesCollection
+    Private Function ParseCompanyPrices(ByVal Accountname As String, ByVal symbol As String, ByVal period As TimePeriods, ByVal bars As Integer, ByVal fromdate As DateTime, ByVal todate As DateTime, ByVal useDateRange As Boolean) As ICompanyPricesCollection
 
         Dim ccpcol As ICompanyPricesCollection
         Dim ccp As ICompanyPrices
 
-        Dim substr2 As String
+        Dim rateName As String
         Dim getDataStr As String
         Dim sTimeStamp As DateTime
         Dim RData As String
-        Dim ms_ As Integer
-        Dim me_ As Integer
+        Dim rowsStart As Integer
+        Dim rowsEnd As Integer
         Dim sr As IO.StringReader
-        Dim FirstRead As Boolean
+        Dim inRows As Boolean
 
-        Dim sr0 As String
-        Dim retVal As String()
-        Dim retval1 As String()
+        Dim line As String
+        Dim fields As String()
+        Dim dateParts As String()
         Dim secStr As String
         Dim msStr As String
-        Dim sprdd As Double
-        Dim sell As Double
+        Dim high As Double
+        Dim low As Double
         Dim buy As Double
-        Dim retval0 As ICompanyPrices
 
-        Dim d0 = DateTime.UtcNow
+        Dim requestStart = DateTime.UtcNow
 
-        Dim Allsymboldata = Me(sy)
+        Dim livePrices = Me(symbol)
 
         ccpcol = Nothing
 
-        If Allsymboldata Is Nothing Then Throw New Exception("")
+        If livePrices Is Nothing Then Throw New Exception("")
 
-        substr2 = ReadConfigValue(Allsymboldata.Prices.SymbolLongName)
-        If Len(substr2) = 0 Then Throw New Exception("CPrices Failed to find ")
+        rateName = ReadConfigValue(livePrices.Prices.SymbolLongName)
+        If Len(rateName) = 0 Then Throw New Exception("CPrices Failed to find ")
 
         getDataStr = _accountPrefix & "series?rate="
-        getDataStr = getDataStr & substr2 & ""
+        getDataStr = getDataStr & rateName & ""
 
-        Select Case tm
+        Select Case period
             Case TimePeriods.tpTick
                 getDataStr &= ""
             Case TimePeriods.tp1min
@@ -126,9 +125,9 @@ Partial Public Class CPricesRemote
                 getDataStr &= ""
         End Select
 
-        getDataStr = getDataStr & "&bars=" & CStr(rnds)
+        getDataStr = getDataStr & "&bars=" & bars
 
-        If IncludeBidAndAskForSpreadHistory Then
+        If useDateRange Then
             getDataStr = getDataStr & "&from=" & fromdate.ToString("yyyyMMdd'T'HH:mm:ss.fff") & "&to=" & todate.ToString("yyyyMMdd'T'HH:mm:ss.fff")
         End If
 
@@ -138,66 +137,66 @@ Partial Public Class CPricesRemote
         RData = QueryDataString(getDataStr, False)
         WriteEntry("getDataRStr time delay is   " & MyBase.timeDelay(sTimeStamp), MidebexLogger.LogLevel.LOG_LEVEL_INFO)
 
-        ms_ = InStr(RData, "<rows>")
-        me_ = InStr(RData, "</rows>")
+        rowsStart = InStr(RData, "<rows>")
+        rowsEnd = InStr(RData, "</rows>")
 
         ' The reply must be non-empty and contain both markers, or nothing is parsed.
-        If Len(RData) = 0 Or ms_ = 0 Or me_ = 0 Then Throw New Exception("")
+        If Len(RData) = 0 Or rowsStart = 0 Or rowsEnd = 0 Then Throw New Exception("")
 
         ccpcol = New CCompanyPricesCol(Me, False)
 
         sr = New IO.StringReader(RData)
 
-        FirstRead = False
+        inRows = False
         sTimeStamp = DateTime.UtcNow
 
         Do While sr.Peek <> -1
 
-            sr0 = sr.ReadLine
+            line = sr.ReadLine
             ' The end check runs before parsing and the start check after it, so neither marker
             ' line is parsed as a record.
-            If InStr(sr0, "</rows>") > 0 Then FirstRead = False
+            If InStr(line, "</rows>") > 0 Then inRows = False
 
-            If FirstRead Then
-                retVal = Split(sr0, "~!@")
-                If retVal.Length > 0 Then
+            If inRows Then
+                fields = Split(line, "~!@")
+                If fields.Length > 0 Then
                     ccp = New CCompanyPrices(Me, False)
-                    ccp.Settings = Allsymboldata.Settings
+                    ccp.Settings = livePrices.Settings
 
-                    retVal(0) = Replace(retVal(0), "-", "/")
-                    ' After the dashes are replaced, fields 0 to 4 are year, month, day, hour and
+                    fields(0) = Replace(fields(0), "-", "/")
+                    ' After the dashes are replaced, date parts 0 to 4 are year, month, day, hour and
                     ' minute. Seconds and milliseconds are read only when present, else they are zero.
-                    retval1 = Split(retVal(0), "  ")
+                    dateParts = Split(fields(0), "  ")
 
                     secStr = "0"
-                    If retval1.Length >= 6 Then secStr = retval1(5)
+                    If dateParts.Length >= 6 Then secStr = dateParts(5)
                     msStr = "0"
-                    If retval1.Length >= 7 Then msStr = retval1(6)
+                    If dateParts.Length >= 7 Then msStr = dateParts(6)
 
-                    Dim xa As DateTime = New DateTime(CInt(retval1(0)), CInt(retval1(1)), CInt(retval1(2)), CInt(retval1(3)), CInt(retval1(4)), CInt(secStr), CInt(msStr))
-                    ccp.Prices.EntryDate = xa
-                    ccp.Prices.TradeDate = xa
+                    Dim tradeTime As DateTime = New DateTime(CInt(dateParts(0)), CInt(dateParts(1)), CInt(dateParts(2)), CInt(dateParts(3)), CInt(dateParts(4)), CInt(secStr), CInt(msStr))
+                    ccp.Prices.EntryDate = tradeTime
+                    ccp.Prices.TradeDate = tradeTime
 
-                    ccp.Prices.Symbol = Allsymboldata.Prices.Symbol
-                    ccp.Prices.SymbolLongName = Allsymboldata.Prices.SymbolLongName
+                    ccp.Prices.Symbol = livePrices.Prices.Symbol
+                    ccp.Prices.SymbolLongName = livePrices.Prices.SymbolLongName
 
-                    ccp.Prices.PriceData(PriceValueTypes.open) = ParseDouble(retVal(1))
+                    ccp.Prices.PriceData(PriceValueTypes.open) = ParseDouble(fields(1))
 
-                    If tm <> TimePeriods.tpTick Then
-                        sprdd = ParseDouble(retVal(2))
-                        sell = ParseDouble(retVal(3))
-                        buy = ParseDouble(retVal(4))
+                    If period <> TimePeriods.tpTick Then
+                        high = ParseDouble(fields(2))
+                        low = ParseDouble(fields(3))
+                        buy = ParseDouble(fields(4))
 
                         ' A high more than ten times the buy price is replaced by buy. Example:
                         ' buy 1.2 and high 15 gives a high of 1.2, because 15 > 12.
-                        If buy * 10 < sprdd Then sprdd = buy
+                        If buy * 10 < high Then high = buy
 
                         ' A low under a tenth of buy is replaced by buy. Example: buy 1.2 and low
                         ' 0.1 gives a low of 1.2, because 0.1 < 0.12.
-                        If buy - (buy * 0.9) > sell Then sell = buy
+                        If buy - (buy * 0.9) > low Then low = buy
 
-                        ccp.Prices.PriceData(PriceValueTypes.high) = sprdd
-                        ccp.Prices.PriceData(PriceValueTypes.low) = sell
+                        ccp.Prices.PriceData(PriceValueTypes.high) = high
+                        ccp.Prices.PriceData(PriceValueTypes.low) = low
 
                         ccp.Prices.PriceData(PriceValueTypes.bid) = buy
                         ccp.Prices.PriceData(PriceValueTypes.ask) = buy
@@ -212,29 +211,28 @@ Partial Public Class CPricesRemote
                     ' A non-empty account name stores a per-account clone instead of the shared
                     ' record.
                     If Not String.IsNullOrEmpty(Accountname) Then
-                        retval0 = CType(ccp, CCompanyPrices).CloneForAccount(Accountname)
-                        ccpcol.Add(retval0)
+                        ccpcol.Add(CType(ccp, CCompanyPrices).CloneForAccount(Accountname))
                     Else
                         ccpcol.Add(ccp)
                     End If
                 End If
             End If
 
-            If InStr(sr0, "<rows>") > 0 Then FirstRead = True
+            If InStr(line, "<rows>") > 0 Then inRows = True
 
         Loop
 
-        WriteEntry("getDataRStr and RNStr time delay is   " & MyBase.timeDelay(sTimeStamp) & " to get data with from date  of " & MyBase.timeDelay(d0), MidebexLogger.LogLevel.LOG_LEVEL_INFO)
+        WriteEntry("getDataRStr and RNStr time delay is   " & MyBase.timeDelay(sTimeStamp) & " to get data with from date  of " & MyBase.timeDelay(requestStart), MidebexLogger.LogLevel.LOG_LEVEL_INFO)
 
         Return ccpcol
 
     End Function
 
-    Private Function ParseDouble(ByVal x As String) As Double
+    Private Function ParseDouble(ByVal text As String) As Double
         Try
             ' Val reads only the leading numeric part, with '.' as the decimal point in any
             ' culture. Text that is not a number gives 0.
-            Return Val(x)
+            Return Val(text)
         Catch ex As Exception
 
             Return 0
