@@ -345,8 +345,8 @@ Partial Public Class CPricesRemote
 
 
     Private Sub QueueSymbolUpdate(ByVal TwoCharSymbol As String, ByVal forced As Boolean)
-        Dim RaWThrottleEnqueue As Boolean
-        Dim throttle__ms As Integer
+        Dim enqueueNow As Boolean
+        Dim throttleMs As Integer
         Dim lastUpdateTime As DateTime
 
         Dim enqueueSucceeded As Boolean = False 'will be used to see if we need to signal the update timer
@@ -366,44 +366,43 @@ Partial Public Class CPricesRemote
                     enqueueSucceeded = True
                 End If
             Else
-                RaWThrottleEnqueue = False
+                enqueueNow = False
 
                 If _pendingSymbolQueue.Contains(TwoCharSymbol) Then
                     'do nothing.. it is queued.. no need to queue
                 Else
-                    throttle__ms = Me.ThrottleSymbolUpdates_ms(TwoCharSymbol)
+                    throttleMs = Me.ThrottleSymbolUpdates_ms(TwoCharSymbol)
 
                     ' A throttle of zero or less disables throttling, and the symbol is queued at
                     ' once.
-                    If throttle__ms > 0 Then 'throttling data so do not enqueue unless enough time has eplapsed
+                    If throttleMs > 0 Then 'throttling data so do not enqueue unless enough time has elapsed
                         If _lastSentAt.TryGetValue(TwoCharSymbol, lastUpdateTime) Then
 
-                            Dim tms = DateTime.UtcNow.Subtract(lastUpdateTime)
                             ' Inside the window the symbol is scheduled, not queued. Example:
                             ' throttle 500 ms, last sent 200 ms ago, so the next allowed time is
                             ' now plus 500 ms, not the 300 ms remaining.
-                            If tms.TotalMilliseconds < throttle__ms Then
+                            If DateTime.UtcNow.Subtract(lastUpdateTime).TotalMilliseconds < throttleMs Then
                                 If _nextAllowedTimes.ContainsKey(TwoCharSymbol) Then
                                     'do nothing.. already scheduled
                                 Else
-                                    _nextAllowedTimes(TwoCharSymbol) = DateTime.UtcNow.AddMilliseconds(CDbl(throttle__ms))
+                                    _nextAllowedTimes(TwoCharSymbol) = DateTime.UtcNow.AddMilliseconds(throttleMs)
                                     enqueueSucceeded = True
                                 End If
                             Else
                                 ' Past the window, a symbol that already has a scheduled time is
                                 ' left to that schedule rather than queued as well.
-                                If Not _nextAllowedTimes.ContainsKey(TwoCharSymbol) Then RaWThrottleEnqueue = True
+                                If Not _nextAllowedTimes.ContainsKey(TwoCharSymbol) Then enqueueNow = True
                             End If
 
                         Else
-                            RaWThrottleEnqueue = True
+                            enqueueNow = True
                         End If
                     Else
                         'case where there is no throttling for symbol
-                        RaWThrottleEnqueue = True
+                        enqueueNow = True
                     End If
 
-                    If RaWThrottleEnqueue Then
+                    If enqueueNow Then
                         _pendingSymbolQueue.Enqueue(TwoCharSymbol)
                         enqueueSucceeded = True
                     End If
