@@ -14,7 +14,7 @@ Partial Public Class CPricesRemote
     Private _configDocument As XmlDocument
     Private _symbolCollections As Dictionary(Of Integer, ISymbolCollection)
     Private _syncRoot As Object
-    Private ReadOnly _accountPrefix As String
+    Private ReadOnly _dataHostUrl As String
 
 #Region "XML Definitions"
     ''' <summary>
@@ -26,7 +26,7 @@ Partial Public Class CPricesRemote
         Dim sRet As String = ""
         SyncLock _syncRoot
             If _configDocument Is Nothing Then
-                Dim strPath = _accountPrefix + "CurrencyDefs.xml"
+                Dim strPath = _dataHostUrl + "CurrencyDefs.xml"
                 Dim document As New XmlDocument
                 document.Load(strPath)
                 _configDocument = document

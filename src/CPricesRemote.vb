@@ -37,11 +37,11 @@ Partial Public Class CPricesRemote
 
 #Region "ctor"
     ''' <summary>
-    ''' accountPrefix is the data host's base URL; the handlers get the symbols whose prices or
+    ''' dataHostUrl is the data host's base URL; the handlers get the symbols whose prices or
     ''' settings were updated.
     ''' </summary>
-    Public Sub New(ByVal accountPrefix As String, ByVal priceUpdateHandler As SymbolUpdateEvent, ByVal settingsUpdateHandler As SymbolUpdateEvent)
-        _accountPrefix = accountPrefix
+    Public Sub New(ByVal dataHostUrl As String, ByVal priceUpdateHandler As SymbolUpdateEvent, ByVal settingsUpdateHandler As SymbolUpdateEvent)
+        _dataHostUrl = dataHostUrl
         _priceUpdateHandler = priceUpdateHandler
         _settingsUpdateHandler = settingsUpdateHandler
         _subscriptions = New Dictionary(Of String, SubscriptionEntry)
@@ -97,7 +97,7 @@ Partial Public Class CPricesRemote
         rateName = ReadConfigValue(livePrices.Prices.SymbolLongName)
         If Len(rateName) = 0 Then Throw New Exception("CPrices Failed to find ")
 
-        getDataStr = _accountPrefix & "series?rate="
+        getDataStr = _dataHostUrl & "series?rate="
         getDataStr = getDataStr & rateName & ""
 
         Select Case period
@@ -453,7 +453,7 @@ Partial Public Class CPricesRemote
 
     ''' <summary>The SQL sent to the data host; its reply as text.</summary>
     Private Function RStr(ByVal sql As String) As String
-        Return QueryDataString(_accountPrefix & "sql?query=" & Uri.EscapeDataString(sql), False)
+        Return QueryDataString(_dataHostUrl & "sql?query=" & Uri.EscapeDataString(sql), False)
     End Function
 
     ''' <summary>HTTP GET of the url; the reply is read asynchronously and returned as text.</summary>
