@@ -168,7 +168,6 @@ Partial Public Class CPricesRemote
     End Function
 
     Private Function GetOrCreateCompanyPrices(ByVal symbol As String, ByVal createIfMissing As Boolean) As ICompanyPrices
-        Dim syncCompanyPrices As ICompanyPrices    'the prices object for the synchronizer
         Dim cp As ICompanyPrices = Nothing
         ' Entries are keyed by the resolved symbol, so an alias and its target share one prices
         ' object.
@@ -184,10 +183,9 @@ Partial Public Class CPricesRemote
                     StoreCompanyPrices(symbol_, _companyPrices, cp)
                 End If
             End If
-            syncCompanyPrices = cp
         End SyncLock
 
-        Return syncCompanyPrices
+        Return cp
     End Function
 
     Private Sub SetCompanyPrices(ByVal symbol As String, ByVal cp As ICompanyPrices)

@@ -108,13 +108,10 @@ Partial Public Class CPricesRemote
                         RestartPriceStreams()
                     End SyncLock
                 Else
-                    Dim now_time As DateTime = DateTime.UtcNow
-
-                    Dim diff_time_from_last As TimeSpan = now_time.Subtract(_lastRequestTime)
                     ' _lastRequestTime only moves when streams are restarted, so after 300
                     ' seconds without a restart this check runs on every tick until a restart
                     ' happens.
-                    If diff_time_from_last.TotalSeconds > 300 Then
+                    If DateTime.UtcNow.Subtract(_lastRequestTime).TotalSeconds > 300 Then
                         Dim restart_streams As Boolean = True
                         ' A restart needs a non-empty set under Integer.MinValue and, when a
                         ' trader is attached, a non-empty set for its CompanyID as well.
@@ -247,7 +244,7 @@ Partial Public Class CPricesRemote
         Dim result As New StringBuilder
         Dim lCount As Integer
         Dim lCurr As Integer
-        Dim l_ri As MelneVioInterfaces.ICompanyPrices
+        Dim row As MelneVioInterfaces.ICompanyPrices
 
         If (Period <> MelneVioInterfaces.TimePeriods.RelTime_Min1) Then
             result.AppendLine("<Date></Date><Bid></Bid><Ask></Ask><High></High><Low></Low><Vol></Vol><Lot></Lot>")
@@ -260,16 +257,16 @@ Partial Public Class CPricesRemote
             lCurr = 1
             ' The collection is read with indexes 1 to Count.
             Do While (lCurr <= lCount)
-                l_ri = time_series(lCurr)
+                row = time_series(lCurr)
 
                 If (Period <> MelneVioInterfaces.TimePeriods.RelTime_Min1) Then
-                    result.AppendLine(l_ri.Prices.TradeDate.ToString("yyyy-MM-dd HH:mm:ss~0~") + "~" _
-                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.High)) + "~" _
-                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Low)) + "~" _
-                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Close)) + "~" _
-                    + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Volume)) + "~0~")
+                    result.AppendLine(row.Prices.TradeDate.ToString("yyyy-MM-dd HH:mm:ss~0~") + "~" _
+                    + CStr(row.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.High)) + "~" _
+                    + CStr(row.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Low)) + "~" _
+                    + CStr(row.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Close)) + "~" _
+                    + CStr(row.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Volume)) + "~0~")
                 Else
-                    result.AppendLine(l_ri.Prices.TradeDate.ToString("yyyy-MM-dd") + "~" + CStr(l_ri.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Volume)) + "~0")
+                    result.AppendLine(row.Prices.TradeDate.ToString("yyyy-MM-dd") + "~" + CStr(row.Prices.PriceData(MelneVioInterfaces.PriceValueTypes.Volume)) + "~0")
                 End If
 
                 lCurr = (lCurr + 1)

@@ -141,9 +141,7 @@ Partial Public Class CPricesRemote
                                 Me._pendingSymbolQueue.Enqueue(kv.Key)
                                 Me._nextAllowedTimes.Remove(kv.Key)
                             Else
-                                Dim dueTime As Date = kv.Value
-                                Dim remaining As TimeSpan = dueTime.Subtract(Date.UtcNow)
-                                Dim remainingMs As Integer = CInt(remaining.TotalMilliseconds)
+                                Dim remainingMs As Integer = CInt(kv.Value.Subtract(Date.UtcNow).TotalMilliseconds)
                                 Dim throttleMs As Integer = Me.ThrottleSymbolUpdates_ms(kv.Key)
                                 ' A due time further off than one throttle interval is pulled
                                 ' back to now plus that interval, so no symbol waits longer
