@@ -1,5 +1,5 @@
-' Starts both stand-ins on 127.0.0.1, connects a CPricesRemote to them and runs each job once for
-' EURUSD and GBPUSD, printing what comes back.
+' Starts both stand-ins on 127.0.0.1, connects a CPricesRemote to them and uses each feature once
+' for EURUSD and GBPUSD, printing what comes back.
 Module Program
     Private Const Company As Integer = 7
     Private Const Account As String = "ACC-1"

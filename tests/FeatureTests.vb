@@ -1,5 +1,5 @@
-''' <summary>One test for each job of the library.</summary>
-Public Class JobTests
+''' <summary>One test for each feature of the library.</summary>
+Public Class FeatureTests
 
     <Fact>
     Public Sub Connect_ReachesThePricesServer()
